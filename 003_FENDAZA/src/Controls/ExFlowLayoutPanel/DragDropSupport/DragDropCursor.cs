@@ -1,0 +1,117 @@
+using System;
+using System.Windows.Forms;
+using System.Drawing;
+
+namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
+{
+    /// <summary>
+    /// 指定コントロールからCursorを作成するクラス
+    /// </summary>
+    public static class DragDropCursor
+    {
+        private const int DefaultCursorWidth = 12;
+        private const int DefaultCursorHeight = 16;
+
+        /// <summary>
+        /// Controlから、Cursorを作成する
+        /// </summary>
+        /// <param name="c">作成の元となるコントロール</param>
+        /// <returns>ドラッグ中のカーソル</returns>
+        public static CursorSet ConvertToCursor(Control c)
+        {
+            // Stopアイコンとカーソルを合成
+            Bitmap stop = Properties.Resources.Stop;
+            // Magenta pixels in the resource bitmaps become transparent.
+            stop.MakeTransparent(Color.Magenta);
+            Bitmap plus = Properties.Resources.Plus;
+            plus.MakeTransparent(Color.Magenta);
+            // The canvas leaves room past the control image for the arrow cursor and the plus or
+            // stop badge.
+            Bitmap canvas = new Bitmap(c.Bounds.Width + plus.Width + DefaultCursorWidth, c.Bounds.Height + plus.Height + DefaultCursorHeight, System.Drawing.Imaging.PixelFormat.Format32bppArgb);
+
+            c.DrawToBitmap(canvas, new Rectangle(Point.Empty, c.Bounds.Size));
+
+            // 全体を半透明にする
+            for (int y = 0; y < c.Bounds.Height; y++)
+            {
+                for (int x = 0; x < c.Bounds.Width; x++)
+                {
+                    // Alpha 200 of 255 makes the control image about 78% opaque.
+                    Color col = Color.FromArgb(200, canvas.GetPixel(x, y));
+                    canvas.SetPixel(x, y, col);
+                }
+            }
+
+            CursorSet result = new CursorSet();
+            using (var g = Graphics.FromImage(canvas))
+            {
+                // The arrow is drawn at the canvas centre, so it ends up on top of the control
+                // image.
+                Point cursorPoint = new Point(canvas.Width / 2, canvas.Height / 2);
+                Cursors.Default.Draw(g, new Rectangle(cursorPoint, Cursors.Default.Size));
+                // The Move cursor is taken before any badge is drawn on the canvas.
+                result.Move = new Cursor(canvas.GetHicon());
+
+                // The plus badge goes on a copy so the Stop badge drawn next is not combined with
+                // it.
+                using (var bitmap = (Bitmap)canvas.Clone())
+                {
+                    using (var g2 = Graphics.FromImage(bitmap))
+                    {
+                        // Both badges sit one default cursor size below and right of the arrow
+                        // tip; the Stop badge reuses this shifted point.
+                        cursorPoint.Offset(DefaultCursorWidth, DefaultCursorHeight);
+                        g2.DrawImageUnscaled(plus, cursorPoint);
+                    }
+
+                    result.Copy = new Cursor(bitmap.GetHicon());
+                }
+                {
+                    g.DrawImageUnscaled(stop, cursorPoint);
+                    result.None = new Cursor(canvas.GetHicon());
+                }
+            }
+
+            // The Cursor objects keep their own icon handles, so the source bitmaps can be
+            // disposed here.
+            plus.Dispose();
+            stop.Dispose();
+            canvas.Dispose();
+            return result;
+        }
+    }
+    /// <summary>
+    /// Holds the Move, Copy and None cursors from one conversion; disposing it disposes all three.
+    /// </summary>
+    public sealed class CursorSet : IDisposable
+    {
+        public Cursor Move;
+        public Cursor Copy;
+        public Cursor None;
+
+        private bool disposed;
+
+        public void Dispose()
+        {
+            Dispose(true);
+            GC.SuppressFinalize(this);
+        }
+        private void Dispose(bool disposing)
+        {
+            if (!disposed)
+            {
+                if (disposing)
+                {
+                    if (Move != null) Move.Dispose();
+                    if (Copy != null) Copy.Dispose();
+                    if (None != null) None.Dispose();
+                }
+            }
+            disposed = true;
+        }
+        ~CursorSet()
+        {
+            Dispose(false);
+        }
+    }
+}
