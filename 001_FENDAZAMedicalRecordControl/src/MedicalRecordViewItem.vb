@@ -101,6 +101,10 @@ Public Class MedicalRecordViewItem
 
     End Sub
 
+    Public Sub New(ByVal owner As MedicalRecordView)
+        mMedicalRecordView = owner
+    End Sub
+
     ''' <summary>
     ''' Shallow copy: the clone shares the owning view and every referenced object. Entries that
     ''' hold resources override this.

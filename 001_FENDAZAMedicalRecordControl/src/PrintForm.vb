@@ -28,6 +28,27 @@ Public Class PrintForm
         End Get
     End Property
 
+    ''' <summary>
+    ''' Lays out an A4 portrait sheet in hundredths of an inch (827 x 1169): the frame with a 40
+    ''' margin, 70 from the top, split in two halves, and the name line on the right half just above
+    ''' the frame.
+    ''' </summary>
+    Public Sub New(ByVal no As String, ByVal name As String, ByVal font As Font, ByVal category As String, ByVal flgPrint2 As Boolean)
+        _no = no
+        _name = name
+        _font = font
+        _medicalCatagory = category
+        _flgPrint2 = flgPrint2
+        _pageBounds = New Rectangle(40, 70, 827 - 80, 1169 - 70 - 40)
+        _pageLeftBounds = New Rectangle(_pageBounds.X, _pageBounds.Y, _pageBounds.Width \ 2, _pageBounds.Height)
+        _pageRightBounds = New Rectangle(_pageLeftBounds.Right, _pageBounds.Y, _pageBounds.Right - _pageLeftBounds.Right, _pageBounds.Height)
+        _nameBounds = New Rectangle(_pageRightBounds.X, _pageBounds.Y - 40, _pageRightBounds.Width, 35)
+    End Sub
+
+    Public Sub New(ByVal no As String, ByVal name As String, ByVal font As Font)
+        Me.New(no, name, font, String.Empty, False)
+    End Sub
+
     Public Sub DrawOverlay(ByVal g As Graphics)
 
         ' When _flgPrint2 is set, the record name is drawn at the page's left edge on the same

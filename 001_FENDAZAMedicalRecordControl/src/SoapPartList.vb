@@ -146,7 +146,7 @@ Public Class SoapPartList : Implements IList(Of SoapPart), ICloneable
 
         Dim newSoapPart As New SoapPartList(mMedicalRecordView)
 
-        For Each item In mParts
+        For Each item As SoapPart In mParts
 
             newSoapPart.Add(CType(item.Clone, SoapPart))
 

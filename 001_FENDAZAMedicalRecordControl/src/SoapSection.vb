@@ -54,7 +54,7 @@ Public Class SoapSection : Implements IList(Of MedicalRecordViewItem)
 
         End If
 
-        For Each item In items
+        For Each item As MedicalRecordViewItem In items
             Add(item)
         Next
 
