@@ -343,6 +343,35 @@ Public Class MedicalRecordView
         End Set
     End Property
 
+    Public Sub New()
+        mPages = New PageList(Me)
+        mPrescriptionColumns = New PrescriptionListColumnHeaderList(Me)
+        Dim aColumnTypes() As PrescriptionListColumnType = {PrescriptionListColumnType.No, PrescriptionListColumnType.Category, PrescriptionListColumnType.Name, PrescriptionListColumnType.Quantity, PrescriptionListColumnType.Unit}
+        For i As Integer = 0 To aColumnTypes.Length - 1
+            mPrescriptionColumns.Add(New PrescriptionListColumnHeader(Me, i, aColumnTypes(i), aColumnTypes(i).ToString()))
+        Next
+        mRenderer = New MedicalRecordRenderer(Me)
+        mLayoutManager = New MedicalRecordViewLayoutManager(Me)
+        mNavigationManager = New MedicalRecordViewNavigationManager(Me)
+        vScrollBar = New VScrollBar()
+
+        mRichTextBox = New ExRichTextBox()
+        mRichTextBox.Visible = False
+        Controls.Add(mRichTextBox)
+        AddHandler mRichTextBox.TextChanged, AddressOf RichTextBox_TextChanged
+        AddHandler mRichTextBox.MouseWheel, AddressOf RichTextBox_MouseWheel
+        AddHandler Resize, AddressOf MedicalRecordView_Resize
+
+        fontSmall = New Font(Font.FontFamily, 9.0F)
+        SoapPartLabelWidth = 30
+        PrescriptionNoColumnWidth = 30
+        PrescriptionCategoryColumnWidth = 100
+        PrescriptionQuantityColumnWidth = 60
+        PrescriptionUnitColumnWidth = 50
+        ' The first paint lays the pages out.
+        mMeasuring = True
+    End Sub
+
 #Region "Draw"
     Protected Overrides Sub OnCreateControl()
         MyBase.OnCreateControl()
@@ -763,6 +792,9 @@ Public Class MedicalRecordView
     End Sub
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then
+            mNavigationManager.Dispose()
+        End If
         MyBase.Dispose(disposing)
     End Sub
 

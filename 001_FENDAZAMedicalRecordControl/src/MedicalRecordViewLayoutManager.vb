@@ -13,6 +13,9 @@ Public Class MedicalRecordViewLayoutManager
     Private EditTimeDosageLineNum As Integer = 5
     Private DosageTopMargin As Integer = 0
 
+    Public Sub New(ByVal owner As MedicalRecordView)
+        mMedicalRecordView = owner
+    End Sub
 
     ''' <summary>
     ''' Layout runs only while Measuring is set; otherwise only the size is recorded. Both element

@@ -259,10 +259,18 @@ Public Class MedicalRecordViewNavigationManager
 
 
     ''' <summary>
-    ''' Acts only when the first focused selectable element is an image. Sets the resize cursor over
-    ''' the corner handles and resizes while the left button is held.
+    ''' Raises the hover event over any remark element. The rest acts only when the first focused
+    ''' selectable element is an image: it sets the resize cursor over the corner handles and
+    ''' resizes while the left button is held.
     ''' </summary>
     Public Sub MouseMove(e As System.Windows.Forms.MouseEventArgs)
+        Dim pt As Point = New Point(e.Location.X, e.Location.Y - (mMedicalRecordView.ViewOffset * -1))
+        Dim hitInfo As HitInfo = Nothing
+        mMedicalRecordView.HitTest(pt, hitInfo)
+        If hitInfo IsNot Nothing AndAlso hitInfo.Element IsNot Nothing Then
+            mMedicalRecordView.OnRemarkSectionElementHover(New RemarkSectionElementHoverEventArgs(hitInfo.Element, pt, e.Button))
+        End If
+
         Dim ActiveItem As MedicalRecordViewItem = Nothing
 
         If mMedicalRecordView.SelectableElementList IsNot Nothing Then
@@ -277,8 +285,6 @@ Public Class MedicalRecordViewNavigationManager
         If ActiveItem Is Nothing OrElse Not ActiveItem.ItemType = MedicalRecordViewItemType.Image Then
             Return
         End If
-
-        Dim pt As Point = New Point(e.Location.X, e.Location.Y - (mMedicalRecordView.ViewOffset * -1))
 
         Dim nwRect As Rectangle = New Rectangle
         Dim neRect As Rectangle = New Rectangle

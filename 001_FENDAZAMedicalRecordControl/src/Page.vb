@@ -291,6 +291,7 @@ Public Class Page
         Me.mCategory = ""
         Me.mDoctor = ""
         mExaminationDate = examinationDate
+        mSections = New SectionList(owner)
     End Sub
 
 #End Region
