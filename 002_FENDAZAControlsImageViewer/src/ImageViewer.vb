@@ -540,4 +540,62 @@ End Class
 
 #Region "Event Classes"
 
+' Raised by DropImage with the dropped patient image record.
+Public Class DropImageEventArgs
+    Inherits EventArgs
+
+    Private ReadOnly _PatientImage As Business.Patient_image
+
+    Public Sub New(patientImage As Business.Patient_image)
+        Me._PatientImage = patientImage
+    End Sub
+
+    Public ReadOnly Property PatientImage() As Business.Patient_image
+        Get
+            Return Me._PatientImage
+        End Get
+    End Property
+End Class
+
+' Raised by ImageStateChanged with the pan and scale of the paint that changed them.
+Public Class ImageStateChangedEventArgs
+    Inherits EventArgs
+
+    Private ReadOnly _PanX As Integer
+    Private ReadOnly _PanY As Integer
+    Private ReadOnly _Scale As Single
+    Private ReadOnly _SizeToFit As Boolean
+
+    Public Sub New(panX As Integer, panY As Integer, scale As Single, sizeToFit As Boolean)
+        Me._PanX = panX
+        Me._PanY = panY
+        Me._Scale = scale
+        Me._SizeToFit = sizeToFit
+    End Sub
+
+    Public ReadOnly Property PanX() As Integer
+        Get
+            Return Me._PanX
+        End Get
+    End Property
+
+    Public ReadOnly Property PanY() As Integer
+        Get
+            Return Me._PanY
+        End Get
+    End Property
+
+    Public ReadOnly Property Scale() As Single
+        Get
+            Return Me._Scale
+        End Get
+    End Property
+
+    Public ReadOnly Property SizeToFit() As Boolean
+        Get
+            Return Me._SizeToFit
+        End Get
+    End Property
+End Class
+
 #End Region
