@@ -184,10 +184,12 @@ Public Class MedicalRecordViewLayoutManager
 
     Private Function UpdateSoapPart(ByVal soapPart As SoapPart, ByVal soapPartTop As Integer, ByVal g As Graphics) As Integer
         Dim height As Integer
+        ' Measured before the count is read, because editing gives an empty part its first entry.
+        Dim elementsHeight As Integer = UpdateElements(soapPart.Elements, soapPartTop, g)
         If soapPart.Elements.Count > 0 Then
             ' Each entry takes its content height plus 2, and the part adds another 2 at the top.
             ' One text entry 16 high gives a part of 20.
-            soapPart.Bounds = New Rectangle(soapPart.Bounds.X, soapPartTop, mMedicalRecordView.Bounds.Width - mMedicalRecordView.vScrollBar.Width, UpdateElements(soapPart.Elements, soapPartTop, g) + ElementContentMargin.Top)
+            soapPart.Bounds = New Rectangle(soapPart.Bounds.X, soapPartTop, mMedicalRecordView.Bounds.Width - mMedicalRecordView.vScrollBar.Width, elementsHeight + ElementContentMargin.Top)
         Else
             ' A part with no entries takes zero height.
             soapPart.Bounds = New Rectangle(soapPart.Bounds.X, soapPartTop, mMedicalRecordView.Bounds.Width - mMedicalRecordView.vScrollBar.Width, 0)
