@@ -132,14 +132,14 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
             Control.ControlCollection cc = panel.Controls;
 
             // The flow counts as vertical only when there are at least two children and each child
-            // starts at or to the left of the previous child's right edge; a single child is
-            // treated as horizontal.
+            // starts to the left of the previous child's right edge; a single child is treated as
+            // horizontal.
             if (cc.Count < 2)
                 return false;
 
             for (int i = 1; i < cc.Count; ++i)
             {
-                if (cc[i - 1].Right >= cc[i].Left)
+                if (cc[i - 1].Right <= cc[i].Left)
                     return false;
             }
 
