@@ -362,7 +362,7 @@ Public Class MedicalRecordView
         AddHandler mRichTextBox.MouseWheel, AddressOf RichTextBox_MouseWheel
         AddHandler Resize, AddressOf MedicalRecordView_Resize
 
-        fontSmall = New Font(Font.FontFamily, 9.0F)
+        fontSmall = New Font(Font.FontFamily, 7.0F)
         SoapPartLabelWidth = 30
         PrescriptionNoColumnWidth = 30
         PrescriptionCategoryColumnWidth = 100
