@@ -11,17 +11,25 @@ Public Class MedicalRecordViewPrintTests
     Private Shared ReadOnly Ids As New List(Of Integer) From {11, 12}
 
     ''' <summary>
-    ''' Prints the open preview's document again and tells, per sheet, whether anything was drawn
-    ''' inside the page frame.
+    ''' Prints the open preview's document again into page images and closes the preview.
     ''' </summary>
-    Private Shared Function PrintedSheets(Optional landscape As Boolean = False) As Boolean()
+    Private Shared Function PrintAgain(landscape As Boolean) As PreviewPageInfo()
         Dim dialog As AcPrintPreviewDialog = Application.OpenForms.OfType(Of AcPrintPreviewDialog)().Single()
         Assert.Equal(landscape, dialog.Document.DefaultPageSettings.Landscape)
+        ' Mono reports no printable area; give the one a printer reports, portrait as always.
+        AddHandler dialog.Document.QueryPageSettings, Sub(s, e) GetType(PageSettings).GetField("printableArea", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(e.PageSettings, New RectangleF(0, 0, 780, 1070))
         Dim controller As New PreviewPrintController()
         dialog.Document.PrintController = controller
         dialog.Document.Print()
         dialog.Close()
-        Return controller.GetPreviewPageInfo().Select(Function(sheet) CountPixels(New Bitmap(sheet.Image), New Rectangle(45, 75, 700, 1000), AddressOf IsDark) > 0).ToArray()
+        Return controller.GetPreviewPageInfo()
+    End Function
+
+    ''' <summary>
+    ''' Tells, per sheet, whether anything was drawn inside the page frame.
+    ''' </summary>
+    Private Shared Function PrintedSheets() As Boolean()
+        Return PrintAgain(False).Select(Function(sheet) CountPixels(New Bitmap(sheet.Image), New Rectangle(45, 75, 700, 1000), AddressOf IsDark) > 0).ToArray()
     End Function
 
     Private Shared Sub AddLongAndShortRecords(view As MedicalRecordView, pages As PageList)
@@ -99,15 +107,7 @@ Public Class MedicalRecordViewPrintTests
 
             Click(view, Center(aPage.Remark.SoapParts.Free.Elements(1).Bounds))
             view.PrintOnlyImage()
-            Dim dialog As AcPrintPreviewDialog = Application.OpenForms.OfType(Of AcPrintPreviewDialog)().Single()
-            Assert.True(dialog.Document.DefaultPageSettings.Landscape)
-            ' Mono reports no printable area; give the one a printer reports, portrait as always.
-            AddHandler dialog.Document.QueryPageSettings, Sub(s, e) GetType(PageSettings).GetField("printableArea", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(e.PageSettings, New RectangleF(0, 0, 780, 1070))
-            Dim controller As New PreviewPrintController()
-            dialog.Document.PrintController = controller
-            dialog.Document.Print()
-            dialog.Close()
-            Dim sheet As PreviewPageInfo = controller.GetPreviewPageInfo().Single()
+            Dim sheet As PreviewPageInfo = PrintAgain(True).Single()
             Using bmp As New Bitmap(sheet.Image)
                 Assert.Equal(Color.Navy.ToArgb(), bmp.GetPixel(bmp.Width \ 2, bmp.Height \ 2).ToArgb())
                 Assert.NotEqual(Color.Navy.ToArgb(), bmp.GetPixel(bmp.Width \ 2, 5).ToArgb())
