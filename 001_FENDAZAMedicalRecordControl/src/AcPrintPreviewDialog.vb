@@ -1,7 +1,8 @@
 Namespace Global.FENDAZA.PrintPreview
 
     ''' <summary>
-    ''' Print preview window of the record view: a plain PrintPreviewDialog.
+    ''' Stands in for the product's own print-preview window, which is not part of this source: a
+    ''' plain PrintPreviewDialog that the record view fills, maximises and shows.
     ''' </summary>
     Public Class AcPrintPreviewDialog
         Inherits PrintPreviewDialog

@@ -1,7 +1,8 @@
 Namespace Global.FENDAZA.Business
 
     ''' <summary>
-    ''' The record of one patient image that the viewers show and take as drag data.
+    ''' Stands in for the business layer's record of one patient image, which is not part of this
+    ''' source: the four properties the viewers read. The viewers also take it as drag data.
     ''' </summary>
     Public Class Patient_image
 
