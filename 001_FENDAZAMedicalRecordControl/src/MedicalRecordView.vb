@@ -353,7 +353,9 @@ Public Class MedicalRecordView
         mRenderer = New MedicalRecordRenderer(Me)
         mLayoutManager = New MedicalRecordViewLayoutManager(Me)
         mNavigationManager = New MedicalRecordViewNavigationManager(Me)
+        ' Hidden until the layout finds the pages taller than the view.
         vScrollBar = New VScrollBar()
+        vScrollBar.Visible = False
 
         mRichTextBox = New ExRichTextBox()
         mRichTextBox.Visible = False

@@ -19,6 +19,7 @@ Public Class MedicalRecordViewTests
             view.Refresh()
 
             Assert.True(rendered)
+            Assert.False(view.vScrollBar.Visible)
             Assert.Equal(New Rectangle(0, 0, 600 - view.vScrollBar.Width, 65), aPage.HeaderBounds)
             Dim subject As SoapPart = aPage.Remark.SoapParts.Subject
             Assert.Equal(aPage.HeaderBounds.Bottom, subject.Bounds.Top)
