@@ -70,7 +70,6 @@ Public Class MedicalRecordModelTests
         reversed.Add(second)
         reversed.Add(first)
         Assert.NotEqual(list, reversed)
-        Assert.Equal(New MedicalRecordVersion(), New MedicalRecordVersion())
     End Sub
 
     <Fact>

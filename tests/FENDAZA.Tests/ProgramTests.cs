@@ -28,7 +28,7 @@ namespace FENDAZA.Tests
                 Page page = view.Pages.Single();
                 Assert.True(view.AllowEdit);
                 Assert.Equal(3, page.Remark.SoapParts.Free.Elements.OfType<MedicalRecordViewImageItem>().Count());
-                Assert.All(page.Remark.SoapParts.Subject.Elements, e => Assert.Equal(MedicalRecordViewItemType.Rtf, e.ItemType));
+                Assert.Equal(MedicalRecordViewItemType.Rtf, page.Remark.SoapParts.Subject.Elements.Single().ItemType);
                 Assert.Equal(5, page.Prescription.Dosages.Count);
 
                 ImageViewer viewer = form.Controls.OfType<ImageViewer>().Single();
