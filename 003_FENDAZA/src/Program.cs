@@ -36,7 +36,8 @@ namespace FENDAZA
             panel.AllowDrop = true;
             panel.AutoScroll = true;
             panel.Dock = DockStyle.Top;
-            panel.Height = 70;
+            // Drag scrolling acts within 60 px of either edge; 160 leaves a still band between.
+            panel.Height = 160;
             foreach (string path in args)
             {
                 DropSourceCheckBox checkBox = new DropSourceCheckBox();

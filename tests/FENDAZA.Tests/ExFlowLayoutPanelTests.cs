@@ -117,17 +117,53 @@ namespace FENDAZA.Tests
                 Assert.NotEqual(scroll.SmallChange, scroll.LargeChange);
                 int height = panel.ClientSize.Height;
                 TestSupport.Raise(panel, "OnDragEnter", DragArgs(panel, source, new Point(10, height / 2)));
+                // The program's panel leaves a band in the middle where nothing scrolls.
+                TestSupport.Raise(panel, "OnDragOver", DragArgs(panel, source, new Point(10, height / 2)));
+                Assert.Equal(0, scroll.Value);
 
                 // The nearer edge decides the direction; 30 to 59 pixels from it is the outer zone.
                 TestSupport.Raise(panel, "OnDragOver", DragArgs(panel, source, new Point(10, height - 34)));
                 Assert.Equal(scroll.SmallChange, scroll.Value);
+                // At the bottom it stops at the last value a scroll bar can reach.
+                int last = scroll.Maximum - scroll.LargeChange + 1;
+                Assert.True(scroll.SmallChange + scroll.LargeChange > last);
                 TestSupport.Raise(panel, "OnDragOver", DragArgs(panel, source, new Point(10, height - 10)));
-                Assert.Equal(scroll.SmallChange + scroll.LargeChange, scroll.Value);
+                Assert.Equal(last, scroll.Value);
+                TestSupport.Raise(panel, "OnDragOver", DragArgs(panel, source, new Point(10, height - 10)));
+                Assert.Equal(last, scroll.Value);
                 TestSupport.Raise(panel, "OnDragOver", DragArgs(panel, source, new Point(10, 33)));
-                Assert.Equal(scroll.LargeChange, scroll.Value);
+                Assert.Equal(last - scroll.SmallChange, scroll.Value);
                 TestSupport.Raise(panel, "OnDragOver", DragArgs(panel, source, new Point(10, 10)));
                 Assert.Equal(0, scroll.Value);
                 TestSupport.Raise(panel, "OnDragLeave", EventArgs.Empty);
+            }
+        }
+
+        /// <summary>
+        /// The badge's pixels, all but its magenta background, stand together somewhere wholly
+        /// inside the cursor's image, and no pinkish edge of that background is left.
+        /// </summary>
+        private static void AssertShowsWholeBadge(Cursor cursor, Bitmap badge)
+        {
+            using (Bitmap image = Icon.FromHandle(cursor.Handle).ToBitmap())
+            {
+                int[,] pixels = new int[image.Width, image.Height];
+                for (int y = 0; y < image.Height; y++)
+                {
+                    for (int x = 0; x < image.Width; x++)
+                    {
+                        Color c = image.GetPixel(x, y);
+                        Assert.False(c.A > 0 && c.R > 200 && c.G < 60 && c.B > 150, "pinkish pixel " + c);
+                        pixels[x, y] = c.ToArgb();
+                    }
+                }
+                var badgePixels = (from y in Enumerable.Range(0, badge.Height)
+                                   from x in Enumerable.Range(0, badge.Width)
+                                   where badge.GetPixel(x, y).ToArgb() != Color.Magenta.ToArgb()
+                                   select new { x, y, argb = badge.GetPixel(x, y).ToArgb() }).ToList();
+                bool whole = Enumerable.Range(0, image.Width - badge.Width + 1).Any(left => Enumerable.Range(0, image.Height - badge.Height + 1)
+                    .Any(top => badgePixels.All(p => pixels[left + p.x, top + p.y] == p.argb)));
+                Assert.True(whole);
             }
         }
 
@@ -146,6 +182,8 @@ namespace FENDAZA.Tests
                     Assert.False(feedback.UseDefaultCursors);
                     cursors.Add(Cursor.Current);
                 }
+                AssertShowsWholeBadge(cursors[1], Properties.Resources.Plus);
+                AssertShowsWholeBadge(cursors[2], Properties.Resources.Stop);
                 Assert.Equal(3, cursors.Distinct().Count());
                 Assert.DoesNotContain(Cursors.Default, cursors);
                 TestSupport.Raise(source, "OnMouseUp", new MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0));

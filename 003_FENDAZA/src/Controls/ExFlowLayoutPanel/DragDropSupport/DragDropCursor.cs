@@ -26,8 +26,9 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
             Bitmap plus = Properties.Resources.Plus;
             plus.MakeTransparent(Color.Magenta);
             // The canvas leaves room past the control image for the arrow cursor and the plus or
-            // stop badge.
-            Bitmap canvas = new Bitmap(c.Bounds.Width + plus.Width + DefaultCursorWidth, c.Bounds.Height + plus.Height + DefaultCursorHeight, System.Drawing.Imaging.PixelFormat.Format32bppArgb);
+            // stop badge, and is at least twice the badge's offset and size, so the badge drawn
+            // below and right of the centre always fits.
+            Bitmap canvas = new Bitmap(Math.Max(c.Bounds.Width + plus.Width + DefaultCursorWidth, 2 * (plus.Width + DefaultCursorWidth)), Math.Max(c.Bounds.Height + plus.Height + DefaultCursorHeight, 2 * (plus.Height + DefaultCursorHeight)), System.Drawing.Imaging.PixelFormat.Format32bppArgb);
 
             c.DrawToBitmap(canvas, new Rectangle(Point.Empty, c.Bounds.Size));
 

@@ -81,14 +81,15 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
                 }
                 scrollProp.Value = newValue;
             }
-            else if (direction == ScrollDirection.Down && scrollProp.Value < scrollProp.Maximum)
+            else if (direction == ScrollDirection.Down && scrollProp.Value < scrollProp.Maximum - scrollProp.LargeChange + 1)
             {
                 // 下にスクロール
                 int newValue = scrollProp.Value + GetChangeValue(gap, scrollProp);
-                // The new value is clamped to Maximum so a step cannot go past the end.
-                if (scrollProp.Maximum < newValue)
+                // The new value is clamped to the last reachable value, Maximum - LargeChange + 1,
+                // so a step cannot go past the end.
+                if (scrollProp.Maximum - scrollProp.LargeChange + 1 < newValue)
                 {
-                    newValue = scrollProp.Maximum;
+                    newValue = scrollProp.Maximum - scrollProp.LargeChange + 1;
                 }
                 scrollProp.Value = newValue;
             }
