@@ -30,9 +30,7 @@ Public Class ExRichTextBox
         Me.Clear()
         Me.Rtf = Me.mRelatedElement.Rtf
         Me.mRelatedElement.MedicalRecordView.NavigationManager.ActiveElement = Me.mRelatedElement
-        If Not Me.mRelatedElement.MedicalRecordView.AllowEdit Then
-            Me.ReadOnly = True
-        End If
+        Me.ReadOnly = Not Me.mRelatedElement.MedicalRecordView.AllowEdit
         Me.mSuspend = False
         Me.ResumeLayout()
     End Sub

@@ -128,7 +128,7 @@ Partial Public Class MedicalRecordRenderer
 
     Friend Overridable Sub DrawPageBackground(ByVal page As Page, ByVal g As Graphics)
         Using brush As New SolidBrush(MedicalRecordRenderer.ColorTable.PageBackgroundColor)
-            g.FillRectangle(brush, page.Bounds)
+            g.FillRectangle(brush, New Rectangle(page.Bounds.X, page.Top, page.Bounds.Width, page.Bounds.Height))
         End Using
     End Sub
 

@@ -757,7 +757,7 @@ Public Class MedicalRecordView
     End Sub
 
     Friend Sub SelectRichTextElement(ByVal selectToElement As MedicalRecordViewRtfItem)
-        Me.mRichTextBox.Bounds = New Rectangle(selectToElement.Bounds.X, selectToElement.Bounds.Y, selectToElement.Bounds.Width, selectToElement.Bounds.Height)
+        Me.mRichTextBox.Bounds = New Rectangle(selectToElement.Bounds.X, selectToElement.Bounds.Y + ViewOffset * -1, selectToElement.Bounds.Width, selectToElement.Bounds.Height)
         Me.mRichTextBox.Setup(selectToElement)
         ' The caret goes after the last character.
         Me.mRichTextBox.SelectionStart = Me.mRichTextBox.TextLength

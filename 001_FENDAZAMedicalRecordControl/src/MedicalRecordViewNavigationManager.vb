@@ -323,11 +323,15 @@ Public Class MedicalRecordViewNavigationManager
             ElseIf mMedicalRecordView.mNESelected Then
             ElseIf mMedicalRecordView.mSWSelected OrElse (Not draggingSE AndAlso (draggingSW OrElse swRect.Contains(pt))) Then
 
+                If Not draggingSW Then
+                    dragStartRight = ActiveItem.Bounds.Right
+                End If
                 draggingSW = True
 
-                ' Dragging the SW handle keeps X and changes only the width. Example: width 200,
-                ' left 100, e.X 130 gives width 170. The minimum is 50.
-                Dim width As Integer = ActiveItem.Bounds.Width - (e.X - ActiveItem.Bounds.Left)
+                ' Dragging the SW handle keeps X and changes only the width, measured from the
+                ' right edge where the drag started. Example: width 200, left 100 at the start,
+                ' e.X 130 gives width 170. The minimum is 50.
+                Dim width As Integer = dragStartRight - e.X
 
                 If width < 50 Then
                     width = 50
@@ -382,6 +386,7 @@ Public Class MedicalRecordViewNavigationManager
     ''' </summary>
     Private Shared draggingSW As Boolean = False
     Private Shared draggingSE As Boolean = False
+    Private Shared dragStartRight As Integer
     ''' <summary>
     ''' The last size reached by a corner drag. It is Size.Empty until the first drag and is not
     ''' reset by MouseUp.

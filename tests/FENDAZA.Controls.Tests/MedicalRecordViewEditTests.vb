@@ -30,6 +30,15 @@ Public Class MedicalRecordViewEditTests
             Raise(view.RichTextBox, "OnPreviewKeyDown", New PreviewKeyDownEventArgs(Keys.Tab Or Keys.Shift))
             Assert.Same(subject, view.ActiveElement)
             Assert.StartsWith("Sore throat", view.RichTextBox.Text)
+
+            ' Scrolled, Tab puts the box over the next element where it is on screen.
+            form.ClientSize = New Size(600, 150)
+            Application.DoEvents()
+            Raise(view, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 10, 10, -120))
+            Assert.NotEqual(0, view.ViewOffset)
+            Raise(view.RichTextBox, "OnPreviewKeyDown", New PreviewKeyDownEventArgs(Keys.Tab))
+            Assert.Same(objective, view.ActiveElement)
+            Assert.Equal(New Point(objective.Bounds.X, objective.Top), view.RichTextBox.Location)
         End Using
     End Sub
 
@@ -45,6 +54,15 @@ Public Class MedicalRecordViewEditTests
             Click(view, Center(aPage.Remark.SoapParts.Free.Elements(0).Bounds))
             Assert.True(view.RichTextBox.Visible)
             Assert.True(view.RichTextBox.ReadOnly)
+
+            ' Once editing is allowed, the next click opens the box for typing.
+            view.AllowEdit = True
+            view.Refresh()
+            Dim free As MedicalRecordViewRtfItem = aPage.Remark.SoapParts.Free.Elements(0)
+            Click(view, Center(free.Bounds))
+            Assert.False(view.RichTextBox.ReadOnly)
+            view.RichTextBox.Text = "Amended note"
+            Assert.StartsWith("Amended note", free.Text)
         End Using
     End Sub
 
@@ -80,11 +98,14 @@ Public Class MedicalRecordViewEditTests
             Assert.Equal(New Size(246, 126), image.Bounds.Size)
             Assert.Equal(image.Bounds.Size, view.ImageSize)
 
-            ' The SW grip keeps the left edge and narrows by the distance moved right.
+            ' The SW grip keeps the left edge and, over several moves, narrows by the distance
+            ' moved right from the right edge where the drag started.
             Click(view, Center(image.Bounds))
             grip = Center(view.mSWRect)
             Raise(view, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, grip.X, grip.Y, 0))
-            Raise(view, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, grip.X + 40, grip.Y, 0))
+            For dx As Integer = 10 To 40 Step 10
+                Raise(view, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, grip.X + dx, grip.Y, 0))
+            Next
             Raise(view, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, grip.X + 40, grip.Y, 0))
             Assert.Equal(246 - 44, image.Bounds.Width)
 

@@ -161,6 +161,11 @@ Public Class MedicalRecordViewTests
             view.OnViewPage(1)
             Assert.Equal(view.Pages(1).Bounds.Top, view.ViewOffset)
             Assert.Equal(1, view.ActivePageIndex)
+            ' The pages scrolled into view keep their white bodies.
+            Using shot As Bitmap = Snapshot(view)
+                Dim body As New Rectangle(view.Pages(1).Bounds.Right - 40, view.Pages(1).Top + 80, 20, 150)
+                Assert.Equal(20 * 150, CountPixels(shot, body, Function(c) c.ToArgb() = Color.White.ToArgb()))
+            End Using
             view.OnViewPage(3)
             Assert.Equal(1, view.ActivePageIndex)
 
