@@ -312,8 +312,8 @@ Public Class ImageViewer
                     ' draw the image centered and offset
                     Me._Point.X = (Me.Width - (Me._Bitmap.Width * Me._Scale)) / 2.0F
 
-                    ' Align at top if we are smaller than the height
-                    Me._Point.Y = (Me.Top - ((Me._Bitmap.Height * Me._Scale) - Me.Height)) / 2.0F
+                    ' Centred on the control's own height, as in fit mode
+                    Me._Point.Y = (Me.Height - (Me._Bitmap.Height * Me._Scale)) / 2.0F
 
                     ' Ensure that we don't pan off the page when we are smaller
                     ' than the client
@@ -426,8 +426,8 @@ Public Class ImageViewer
 #Region "CROP"
 
     ''' <summary>
-    ''' Runs on every left press, not only in crop mode, and records the anchor corner of the
-    ''' selection.
+    ''' Runs on every left press, not only in crop mode, records the anchor corner of the
+    ''' selection and drops the previous selection's size.
     ''' </summary>
     Private Sub ImageViewer_MouseDown(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
         'Cropping
@@ -435,6 +435,7 @@ Public Class ImageViewer
             If e.Button = MouseButtons.Left Then
                 cropX = e.X
                 cropY = e.Y
+                cropWidth = 0
                 ' Set up pen for cropping rectangle
                 cropPen = New Pen(cropPenColor, cropPenSize)
                 cropPen.DashStyle = DashStyle.DashDotDot
@@ -450,9 +451,9 @@ Public Class ImageViewer
         Try
             Me.Cursor = Cursors.Default
             Try
-                ' cropWidth is the only gate for saving. A leftward drag leaves it below 1 and
-                ' nothing happens; the Cropping setter zeroes it so switching mode drops any
-                ' pending rectangle.
+                ' Only a rightward drag since the last press saves: each press and the Cropping
+                ' setter zero cropWidth, so a plain click or a leftward drag leaves it below 1
+                ' and nothing happens.
                 If cropWidth < 1 Then Exit Sub
                 Dim cropRect As Rectangle = New Rectangle(cropX, cropY, cropWidth, cropHeight)
                 ' The crop source is the control as rendered, at the displayed scale and with the

@@ -148,7 +148,7 @@ Public Class ImageViewer2
                 Else
 
                     _Point.X = (Me.Width - (_Bitmap.Width * _Scale)) / 2
-                    _Point.Y = (Me.Top - ((_Bitmap.Height * _Scale) - Me.Height)) / 2
+                    _Point.Y = (Me.Height - (_Bitmap.Height * _Scale)) / 2
 
                     ' An axis that fits inside the control cannot stay panned, so dragging moves
                     ' only an overflowing axis.

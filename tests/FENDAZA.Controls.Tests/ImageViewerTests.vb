@@ -85,6 +85,15 @@ Public Class ImageViewerTests
             viewer.Refresh()
             Assert.Equal(raised, states.Count)
 
+            ' Below another control, 40 high, the 70 rows are centred in the 160 left: rows 45 to 114.
+            Dim above As New Panel()
+            above.Dock = DockStyle.Top
+            above.Height = 40
+            form.Controls.Add(above)
+            Using bmp As Bitmap = Snap(viewer)
+                Assert.Equal(70, CountPixels(bmp, New Rectangle(100, 45, 1, 70), AddressOf IsNavy))
+            End Using
+
             viewer.ZoomOut()
             viewer.Refresh()
             Assert.Equal(0.6, viewer.Scale, 3)
@@ -151,6 +160,14 @@ Public Class ImageViewerTests
                 Assert.False(IsNavy(cut.GetPixel(50, 5)))
                 Assert.True(IsNavy(cut.GetPixel(50, 30)))
             End Using
+
+            ' A later plain click, with no drag, saves nothing.
+            dialogTitle = Nothing
+            IO.File.Delete(target)
+            answer.Start()
+            Click(viewer, New Point(20, 20))
+            answer.Stop()
+            Assert.Null(dialogTitle)
         End Using
     End Sub
 
@@ -213,6 +230,14 @@ Public Class ImageViewerTests
             Assert.Equal({30, 0}, {last.PanX, last.PanY})
             Assert.Equal(0.6, last.Scale, 3)
             Assert.False(last.SizeToFit)
+            ' Below another control, 40 high, the 60 rows are centred in the 160 left: rows 50 to 109.
+            Dim above As New Panel()
+            above.Dock = DockStyle.Top
+            above.Height = 40
+            form.Controls.Add(above)
+            Using bmp As Bitmap = Snap(viewer)
+                Assert.Equal(60, CountPixels(bmp, New Rectangle(100, 50, 1, 60), AddressOf IsNavy))
+            End Using
 
             viewer.ZoomOut()
             viewer.Refresh()
