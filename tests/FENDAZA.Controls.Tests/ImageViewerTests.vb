@@ -27,6 +27,20 @@ Public Class ImageViewerTests
         Return c.ToArgb() = Color.Navy.ToArgb()
     End Function
 
+    ''' <summary>
+    ''' Puts a 40 high panel above the viewer and counts the navy pixels of column 100 in the rows
+    ''' given.
+    ''' </summary>
+    Private Shared Function NavyRowsBelowAPanel(form As Form, viewer As Control, top As Integer, rows As Integer) As Integer
+        Dim above As New Panel()
+        above.Dock = DockStyle.Top
+        above.Height = 40
+        form.Controls.Add(above)
+        Using bmp As Bitmap = Snap(viewer)
+            Return CountPixels(bmp, New Rectangle(100, top, 1, rows), AddressOf IsNavy)
+        End Using
+    End Function
+
     <Fact>
     Public Sub SetPictureShowsTheFileFittedAndCentredWithTheRecordAsTooltip()
         Dim path As String = WidePicture("viewer-set.png")
@@ -86,13 +100,7 @@ Public Class ImageViewerTests
             Assert.Equal(raised, states.Count)
 
             ' Below another control, 40 high, the 70 rows are centred in the 160 left: rows 45 to 114.
-            Dim above As New Panel()
-            above.Dock = DockStyle.Top
-            above.Height = 40
-            form.Controls.Add(above)
-            Using bmp As Bitmap = Snap(viewer)
-                Assert.Equal(70, CountPixels(bmp, New Rectangle(100, 45, 1, 70), AddressOf IsNavy))
-            End Using
+            Assert.Equal(70, NavyRowsBelowAPanel(form, viewer, 45, 70))
 
             viewer.ZoomOut()
             viewer.Refresh()
@@ -231,13 +239,7 @@ Public Class ImageViewerTests
             Assert.Equal(0.6, last.Scale, 3)
             Assert.False(last.SizeToFit)
             ' Below another control, 40 high, the 60 rows are centred in the 160 left: rows 50 to 109.
-            Dim above As New Panel()
-            above.Dock = DockStyle.Top
-            above.Height = 40
-            form.Controls.Add(above)
-            Using bmp As Bitmap = Snap(viewer)
-                Assert.Equal(60, CountPixels(bmp, New Rectangle(100, 50, 1, 60), AddressOf IsNavy))
-            End Using
+            Assert.Equal(60, NavyRowsBelowAPanel(form, viewer, 50, 60))
 
             viewer.ZoomOut()
             viewer.Refresh()
