@@ -69,6 +69,8 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
 
             // The nearer edge sets the direction; on a tie it scrolls toward the end.
             ScrollDirection direction = (ScrollDirection)(p < gap ? ScrollDirection.Up : ScrollDirection.Down);
+            // The last value a scroll bar can reach; its thumb then ends at Maximum.
+            int lastValue = scrollProp.Maximum - scrollProp.LargeChange + 1;
             if (direction == ScrollDirection.Up && scrollProp.Minimum < scrollProp.Value)
             {
                 // 上にスクロール
@@ -81,15 +83,15 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
                 }
                 scrollProp.Value = newValue;
             }
-            else if (direction == ScrollDirection.Down && scrollProp.Value < scrollProp.Maximum - scrollProp.LargeChange + 1)
+            else if (direction == ScrollDirection.Down && scrollProp.Value < lastValue)
             {
                 // 下にスクロール
                 int newValue = scrollProp.Value + GetChangeValue(gap, scrollProp);
-                // The new value is clamped to the last reachable value, Maximum - LargeChange + 1,
-                // so a step cannot go past the end.
-                if (scrollProp.Maximum - scrollProp.LargeChange + 1 < newValue)
+                // The new value is clamped to the last reachable value so a step cannot go past the
+                // end.
+                if (lastValue < newValue)
                 {
-                    newValue = scrollProp.Maximum - scrollProp.LargeChange + 1;
+                    newValue = lastValue;
                 }
                 scrollProp.Value = newValue;
             }
