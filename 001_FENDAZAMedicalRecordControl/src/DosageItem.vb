@@ -131,6 +131,8 @@ Public Class DosageItem
             .Quantity = mQuantity
             .Unit = mUnit
             .Bounds = mBounds
+            .Prefix = Me.Prefix
+            .Postfix = Me.Postfix
         End With
         Return cloned
     End Function

@@ -81,12 +81,8 @@ Public Class DosageItemList
         mItems.CopyTo(array, arrayIndex)
     End Sub
 
-    ''' <summary>
-    ''' This returns the stored Index without searching. It holds only while Index matches the
-    ''' position set by Add. A Nothing item throws.
-    ''' </summary>
     Public Function IndexOf(ByVal item As DosageItem) As Integer Implements IList(Of DosageItem).IndexOf
-        Return item.Index
+        Return mItems.IndexOf(item)
     End Function
 
     Public Sub Insert(ByVal index As Integer, ByVal item As DosageItem) Implements IList(Of DosageItem).Insert

@@ -101,12 +101,8 @@ Public Class ElementList
         mItems.CopyTo(array, arrayIndex)
     End Sub
 
-    ''' <summary>
-    ''' This returns the stored Index without searching, so it reflects the position at insertion
-    ''' time.
-    ''' </summary>
     Public Function IndexOf(ByVal item As MedicalRecordViewItem) As Integer Implements IList(Of MedicalRecordViewItem).IndexOf
-        Return item.Index
+        Return mItems.IndexOf(item)
     End Function
 
     Public Sub Insert(ByVal index As Integer, ByVal item As MedicalRecordViewItem) Implements IList(Of MedicalRecordViewItem).Insert
@@ -124,9 +120,9 @@ Public Class ElementList
 
         For Each item As MedicalRecordViewItem In mItems
             If TypeOf item Is MedicalRecordViewRtfItem Then
-
+                cloned.Add(item.Clone)
             ElseIf TypeOf item Is MedicalRecordViewImageItem Then
-
+                cloned.Add(item.Clone)
             End If
         Next
 

@@ -85,9 +85,10 @@ Public Class ExRichTextBox
             e.IsInputKey = True
         Else
             If e.Control AndAlso e.KeyCode = Keys.V Then
-                ' The RTF is inserted directly and the clipboard is then cleared, so the base
-                ' paste has nothing to insert a second time. OnKeyPress puts the text back.
-                If Clipboard.ContainsText(TextDataFormat.Rtf) Then
+                ' The RTF is inserted directly, when the box is editable, and the clipboard is
+                ' then cleared, so the base paste has nothing to insert a second time. OnKeyPress
+                ' puts the text back.
+                If Not Me.ReadOnly AndAlso Clipboard.ContainsText(TextDataFormat.Rtf) Then
                     clipboardStr = Clipboard.GetText(TextDataFormat.Rtf)
                     SelectedRtf = clipboardStr
                     Clipboard.Clear()

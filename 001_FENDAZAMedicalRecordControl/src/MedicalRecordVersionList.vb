@@ -65,7 +65,7 @@ Public Class MedicalRecordVersionList
     End Sub
 
     Public Function IndexOf(ByVal item As MedicalRecordVersion) As Integer Implements System.Collections.Generic.IList(Of MedicalRecordVersion).IndexOf
-        Return item.Version - 1
+        Return mItems.IndexOf(item)
     End Function
 
     Public Sub Insert(ByVal index As Integer, ByVal item As MedicalRecordVersion) Implements System.Collections.Generic.IList(Of MedicalRecordVersion).Insert

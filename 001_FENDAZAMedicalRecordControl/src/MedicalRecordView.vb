@@ -819,7 +819,8 @@ Public Class MedicalRecordView
         mExaminationDates = examinationDates
         mPrintMedicalNo = medicalNo
         mPrintPatientName = patientName
-        ' Needs one id per examination date for PrintPage to find every record.
+        ' Needs one id per examination date for PrintPage to find every record. Without ids,
+        ' each record is found by its examination date.
         mMedicalReocrdIDs = medicalIds
         mFlgPrint2 = flg
 
@@ -916,11 +917,11 @@ Public Class MedicalRecordView
     ''' </summary>
     Private Sub PrintPage(ByVal sender As Object, ByVal e As Printing.PrintPageEventArgs)
         If printRemainFlag = False Then
-            ' mMedicalReocrdIDs is indexed by mPrintToPage up to mPrintToPages - 1, so it must
-            ' hold at least as many ids as there were examination dates. Only the first page
-            ' with the id is drawn. If no page has it, this sheet stays without notes and the
-            ' next id follows.
-            For Each aPage As Page In (From p As Page In Pages Where p.Medicalrecord72Id = mMedicalReocrdIDs(mPrintToPage))
+            ' mMedicalReocrdIDs, when given, is indexed by mPrintToPage up to mPrintToPages - 1,
+            ' so it must hold at least as many ids as there were examination dates; without it
+            ' the examination date picks the page. Only the first page with the id or date is
+            ' drawn. If no page has it, this sheet stays without notes and the next one follows.
+            For Each aPage As Page In (From p As Page In Pages Where If(mMedicalReocrdIDs Is Nothing, p.ExaminationDate = mExaminationDates(mPrintToPage), p.Medicalrecord72Id = mMedicalReocrdIDs(mPrintToPage)))
                 ' A new record always starts at its first SOAP part and first element.
                 whichSoapPart = 0
                 whichItem = 0
@@ -961,7 +962,7 @@ Public Class MedicalRecordView
     Private Sub PrintPage2(ByVal sender As Object, ByVal e As Printing.PrintPageEventArgs)
         ' One sheet per id. DrawPage runs in the unsplit mode, which never sets
         ' needNextPageFlag.
-        For Each aPage As Page In (From p As Page In Pages Where p.Medicalrecord72Id = mMedicalReocrdIDs(mPrintToPage))
+        For Each aPage As Page In (From p As Page In Pages Where If(mMedicalReocrdIDs Is Nothing, p.ExaminationDate = mExaminationDates(mPrintToPage), p.Medicalrecord72Id = mMedicalReocrdIDs(mPrintToPage)))
             DrawPage(aPage, e, False)
             Exit For
         Next
@@ -972,7 +973,7 @@ Public Class MedicalRecordView
         If printRemainFlag = False Then
             ' Same flow as PrintPage, but records are looked up in the PageList given to
             ' PrintPreview73 instead of Pages.
-            For Each aPage As Page In (From p As Page In mPages73 Where p.Medicalrecord72Id = mMedicalReocrdIDs(mPrintToPage))
+            For Each aPage As Page In (From p As Page In mPages73 Where If(mMedicalReocrdIDs Is Nothing, p.ExaminationDate = mExaminationDates(mPrintToPage), p.Medicalrecord72Id = mMedicalReocrdIDs(mPrintToPage)))
                 whichSoapPart = 0
                 whichItem = 0
                 DrawPage(aPage, e, True)

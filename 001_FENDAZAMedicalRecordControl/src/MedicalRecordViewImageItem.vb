@@ -81,7 +81,7 @@ Public Class MedicalRecordViewImageItem
     End Sub
 
     Public Overrides Function Clone() As Object
-        Return New MedicalRecordViewImageItem(Me.MedicalRecordView, mImage.Clone, mFileId, mImageId, Me.Bounds.Size, "")
+        Return New MedicalRecordViewImageItem(Me.MedicalRecordView, If(mImage Is Nothing, Nothing, mImage.Clone), mFileId, mImageId, Me.Bounds.Size, Me.ExtraPath)
     End Function
 
     ''' <summary>

@@ -316,8 +316,9 @@ Public Class MedicalRecordViewLayoutManager
 
     ''' <summary>
     ''' Fixed columns take their configured widths, and the Name column gets the rest of the view
-    ''' width. View 800 with fixed columns totalling 300 gives Name 500. Columns of other types keep
-    ''' their width but still count toward the total. Only the first Name column is resized.
+    ''' width beside the scroll bar. View 800, bar 17 and fixed columns totalling 300 give Name 483.
+    ''' Columns of other types keep their width but still count toward the total. Only the first
+    ''' Name column is resized.
     ''' </summary>
     Private Sub ResolvePrescriptionColumnWidth()
         Dim totalTikeiWidth As Integer = 0
@@ -332,11 +333,11 @@ Public Class MedicalRecordViewLayoutManager
                 Case PrescriptionListColumnType.Unit
                     header.Width = mMedicalRecordView.PrescriptionUnitColumnWidth
             End Select
-            totalTikeiWidth += header.Width
+            If header.ColumType <> PrescriptionListColumnType.Name Then totalTikeiWidth += header.Width
         Next
         For Each header As PrescriptionListColumnHeader In mMedicalRecordView.PrescriptionColumns
             If header.ColumType = PrescriptionListColumnType.Name Then
-                header.Width = mMedicalRecordView.Bounds.Width - totalTikeiWidth
+                header.Width = mMedicalRecordView.Bounds.Width - mMedicalRecordView.vScrollBar.Width - totalTikeiWidth
                 Exit For
             End If
         Next

@@ -116,6 +116,9 @@ Public Class MedicalRecordViewUtility
                 mRichTextBox.SelectionStart = i
                 mRichTextBox.SelectionLength = 1
                 Dim sz As SizeF = graphics.MeasureString(mRichTextBox.SelectedText, mRichTextBox.SelectionFont, layoutWidth, sText)
+                ' The first character, a line break too, sets the height of the first line. Later
+                ' lines add their height at each break.
+                If offsetTop = 0 Then offsetTop = CInt(sz.Height)
                 If mRichTextBox.SelectedText = ControlChars.Lf Then
                     offsetTop = CInt(offsetTop + sz.Height)
                     offsetLeft = 0
@@ -125,9 +128,6 @@ Public Class MedicalRecordViewUtility
                     offsetTop = CInt(offsetTop + sz.Height)
                     offsetLeft = 0
                 End If
-                ' The first drawn character sets the height of the first line. Later lines add
-                ' their height at each break.
-                If offsetTop = 0 Then offsetTop = CInt(sz.Height)
                 If offsetLeft + sz.Width > width Then width = CInt(offsetLeft + sz.Width)
                 offsetLeft = CInt(offsetLeft + sz.Width)
             Next i
@@ -177,7 +177,7 @@ Public Class MedicalRecordViewUtility
             .SelectedRtf = rt2
             ' Mid is 1-based, so this reads the last character. The trailing Lf is removed first
             ' so that position beforeLen still points at the start of the appended part.
-            If Mid(.Text, .TextLength, 1) = ControlChars.Lf Then
+            If .TextLength > 0 AndAlso Mid(.Text, .TextLength, 1) = ControlChars.Lf Then
                 .SelectionStart = .TextLength - 1
                 .SelectionLength = 1
                 .SelectedText = ""

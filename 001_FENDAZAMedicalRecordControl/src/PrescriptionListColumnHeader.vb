@@ -57,7 +57,7 @@ Public Class PrescriptionListColumnHeader
 
 #Region "コンストラクタ"
     Public Sub New(ByVal owner As MedicalRecordView, ByVal columnType As PrescriptionListColumnType)
-        Me.New(owner, 0, PrescriptionListColumnType.Undefined, "")
+        Me.New(owner, 0, columnType, "")
     End Sub
 
     ''' <summary>

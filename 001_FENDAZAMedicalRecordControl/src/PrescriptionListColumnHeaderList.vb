@@ -73,8 +73,7 @@ Public Class PrescriptionListColumnHeaderList
     ''' IList.Add 
     ''' </summary> 
     Public Sub Add(ByVal item As PrescriptionListColumnHeader) Implements System.Collections.Generic.ICollection(Of PrescriptionListColumnHeader).Add
-        ' Add leaves item.Index as given, unlike PageList.Add, so IndexOf only matches the
-        ' position when the caller sets Index to it.
+        ' Add leaves item.Index as given, unlike PageList.Add.
         Me.mItems.Add(item)
     End Sub
 
@@ -121,9 +120,7 @@ Public Class PrescriptionListColumnHeaderList
     ''' IList.IndexOf 
     ''' </summary> 
     Public Function IndexOf(ByVal item As PrescriptionListColumnHeader) As Integer Implements System.Collections.Generic.IList(Of PrescriptionListColumnHeader).IndexOf
-        ' Returns the header's stored Index without searching. A header that is not in the list
-        ' still yields its Index rather than -1, and Nothing throws.
-        Return item.Index
+        Return Me.mItems.IndexOf(item)
     End Function
 
     ''' <summary> 

@@ -87,10 +87,11 @@ Public Class Section : Implements ICloneable, IOffsetControllable
     End Property
 
     ''' <summary>
-    ''' RemarkSection overrides this with its own part-by-part copy.
+    ''' RemarkSection overrides this with its own part-by-part copy; a plain section is copied
+    ''' field by field.
     ''' </summary>
     Public Overridable Function Clone() As Object Implements System.ICloneable.Clone
-        Return Clone()
+        Return MemberwiseClone()
 
     End Function
 

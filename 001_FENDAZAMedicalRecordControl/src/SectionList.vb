@@ -80,12 +80,8 @@ Public Class SectionList : Implements IList(Of Section)
         mItems.CopyTo(array, arrayIndex)
     End Sub
 
-    ''' <summary>
-    ''' Returns the section's own Index property rather than searching the list. The result only
-    ''' matches a position if Index was set to it.
-    ''' </summary>
     Public Function IndexOf(ByVal item As Section) As Integer Implements IList(Of Section).IndexOf
-        Return item.Index
+        Return mItems.IndexOf(item)
     End Function
 
     Public Sub Insert(ByVal index As Integer, ByVal item As Section) Implements IList(Of Section).Insert

@@ -145,6 +145,8 @@ Public Class SoapPartList : Implements IList(Of SoapPart), ICloneable
     Public Function Clone() As Object Implements System.ICloneable.Clone
 
         Dim newSoapPart As New SoapPartList(mMedicalRecordView)
+        ' The clones take the places of the five fresh parts.
+        newSoapPart.mParts.Clear()
 
         For Each item As SoapPart In mParts
 

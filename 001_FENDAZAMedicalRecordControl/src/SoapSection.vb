@@ -112,9 +112,7 @@ Public Class SoapSection : Implements IList(Of MedicalRecordViewItem)
 
     Public Function IndexOf(ByVal item As MedicalRecordViewItem) As Integer Implements IList(Of MedicalRecordViewItem).IndexOf
 
-        ' Returns the 1-based index stamped by Add, which is one more than the item's list
-        ' position.
-        Return item.Index
+        Return mItems.IndexOf(item)
 
     End Function
 

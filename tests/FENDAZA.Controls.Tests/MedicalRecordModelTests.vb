@@ -6,8 +6,10 @@ Public Class MedicalRecordModelTests
     Private Shared Function FilledPage(view As MedicalRecordView) As Page
         Dim aPage As Page = AddPage(view, 5)
         aPage.Remark.SoapParts.Subject.AppendRtf(Rtf("Headache"))
-        aPage.Remark.SoapParts.Object.AppendImage(Solid(20, 10, Color.Red), 2, 3, New Size(100, 60), "")
-        AddDosage(aPage, DosageCategory.DivisionCode_21, "Aspirin", 3, "T")
+        aPage.Remark.SoapParts.Object.AppendImage(Solid(20, 10, Color.Red), 2, 3, New Size(100, 60), "scan.png")
+        ' An image entry that holds no picture yet.
+        aPage.Remark.SoapParts.Free.Elements.Add(New MedicalRecordViewImageItem(view))
+        AddDosage(aPage, DosageCategory.DivisionCode_21, "Aspirin", 3, "T").Items(0).Prefix = "Rp "
         Return aPage
     End Function
 
@@ -20,6 +22,17 @@ Public Class MedicalRecordModelTests
         Assert.Equal(original, copy)
         Assert.NotSame(original.Remark, copy.Remark)
         Assert.NotSame(original.Prescription.Dosages(0), copy.Prescription.Dosages(0))
+        Assert.Equal("scan.png", CType(copy.Remark.SoapParts.Object.Elements(1), MedicalRecordViewImageItem).ExtraPath)
+        Assert.Equal("Rp ", copy.Prescription.Dosages(0).Items(0).Prefix)
+
+        ' The element list, the part list and a plain section copy on their own too.
+        Assert.Equal(original.Remark.SoapParts.Object.Elements, original.Remark.SoapParts.Object.Elements.Clone())
+        Dim parts As SoapPartList = CType(original.Remark.SoapParts.Clone(), SoapPartList)
+        Assert.Equal(5, parts.Count)
+        Assert.Equal(original.Remark.SoapParts.Subject, parts.Subject)
+        Dim plain As New Section(MedicalRecordViewSectionType.Remark, view)
+        plain.Bounds = New Rectangle(1, 2, 3, 4)
+        Assert.Equal(plain.Bounds, CType(plain.Clone(), Section).Bounds)
 
         copy.Remark.SoapParts.Subject.Elements(0).SetValue(Rtf("Fever"))
         Assert.NotEqual(original, copy)
@@ -70,6 +83,37 @@ Public Class MedicalRecordModelTests
         reversed.Add(second)
         reversed.Add(first)
         Assert.NotEqual(list, reversed)
+    End Sub
+
+    <Fact>
+    Public Sub IndexOfGivesThePositionInTheListOrMinusOne()
+        Dim view As New MedicalRecordView()
+        Dim versions As New MedicalRecordVersionList()
+        Dim second As New MedicalRecordVersion(2, 10, "Alice", New Date(2024, 2, 1), 12, "Carol", New Date(2024, 2, 2))
+        versions.Add(second)
+        Assert.Equal(0, versions.IndexOf(second))
+        Assert.Equal(-1, versions.IndexOf(New MedicalRecordVersion()))
+
+        Dim aPage As Page = AddPage(view, 1)
+        Dim elements As ElementList = aPage.Remark.SoapParts.Plan.Elements
+        For Each text As String In {"one", "two", "three"}
+            elements.AddRtf(Rtf(text))
+        Next
+        Dim third As MedicalRecordViewItem = elements(2)
+        elements.RemoveAt(0)
+        Assert.Equal(1, elements.IndexOf(third))
+
+        Dim items As New SoapSection(aPage, Nothing)
+        items.Add(third)
+        Assert.Equal(0, items.IndexOf(third))
+
+        Dim aDosage As Dosage = AddDosage(aPage, DosageCategory.DivisionCode_21, "Aspirin", 3, "T")
+        Assert.Equal(-1, aDosage.Items.IndexOf(New DosageItem(aDosage, 0, "Antacid", 2, "T")))
+
+        Dim extra As New PrescriptionListColumnHeader(view, PrescriptionListColumnType.Quantity)
+        view.PrescriptionColumns.Add(extra)
+        Assert.Equal(5, view.PrescriptionColumns.IndexOf(extra))
+        Assert.Equal(-1, view.PrescriptionColumns.IndexOf(New PrescriptionListColumnHeader(view, 1, PrescriptionListColumnType.Category, "")))
     End Sub
 
     <Fact>

@@ -54,6 +54,12 @@ Public Class MedicalRecordViewEditTests
             Click(view, Center(aPage.Remark.SoapParts.Free.Elements(0).Bounds))
             Assert.True(view.RichTextBox.Visible)
             Assert.True(view.RichTextBox.ReadOnly)
+            ' Pasting RTF changes nothing either.
+            Dim note As MedicalRecordViewRtfItem = aPage.Remark.SoapParts.Free.Elements(0)
+            Dim before As String = note.Rtf
+            Clipboard.SetText(Rtf("Pasted"), TextDataFormat.Rtf)
+            Raise(view.RichTextBox, "OnPreviewKeyDown", New PreviewKeyDownEventArgs(Keys.Control Or Keys.V))
+            Assert.Equal(before, note.Rtf)
 
             ' Once editing is allowed, the next click opens the box for typing.
             view.AllowEdit = True

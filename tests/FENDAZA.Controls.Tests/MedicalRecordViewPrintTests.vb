@@ -51,10 +51,13 @@ Public Class MedicalRecordViewPrintTests
         Dim view As New MedicalRecordView()
         Using form As Form = Host(view, 600, 500)
             AddLongAndShortRecords(view, view.Pages)
-            view.PrintPreview(Dates, "123", "Taro", Ids)
-            Dim sheets As Boolean() = PrintedSheets()
-            Assert.InRange(sheets.Length, 3, 5)
-            Assert.All(sheets, AddressOf Assert.True)
+            ' Without ids the examination dates find the records.
+            For Each medicalIds As List(Of Integer) In {Ids, Nothing}
+                view.PrintPreview(Dates, "123", "Taro", medicalIds)
+                Dim sheets As Boolean() = PrintedSheets()
+                Assert.InRange(sheets.Length, 3, 5)
+                Assert.All(sheets, AddressOf Assert.True)
+            Next
         End Using
     End Sub
 

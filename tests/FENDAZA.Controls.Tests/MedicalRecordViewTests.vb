@@ -14,7 +14,11 @@ Public Class MedicalRecordViewTests
             Dim aDosage As Dosage = AddDosage(aPage, DosageCategory.DivisionCode_21, "Aspirin", 3, "T")
             Dim rendered As Boolean = False
             AddHandler view.Rendered, Sub(s, e) rendered = True
+            Dim extra As New PrescriptionListColumnHeader(view, PrescriptionListColumnType.Quantity)
+            view.PrescriptionColumns.Add(extra)
 
+            view.Measuring = True
+            view.Refresh()
             view.Measuring = True
             view.Refresh()
 
@@ -32,6 +36,9 @@ Public Class MedicalRecordViewTests
             Assert.Equal(aPage.Prescription.HeaderBounds.Bottom, item.Bounds.Top)
             Assert.Equal(view.PrescriptionNoColumnWidth + view.PrescriptionCategoryColumnWidth, item.Bounds.Left)
             Assert.Equal(aPage.Prescription.Bounds.Bottom, aPage.Bounds.Bottom)
+            ' Every column takes its type's width, and Name what the others leave beside the bar.
+            Assert.Equal(view.PrescriptionQuantityColumnWidth, extra.Width)
+            Assert.Equal(600 - view.vScrollBar.Width - view.PrescriptionColumns.Where(Function(h) h.ColumType <> PrescriptionListColumnType.Name).Sum(Function(h) h.Width), view.PrescriptionColumns(2).Width)
 
             Using bmp As Bitmap = Snapshot(view)
                 ' Header band, page icon and the title, version and create/update lines in it.
