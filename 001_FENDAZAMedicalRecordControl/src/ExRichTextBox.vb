@@ -6,6 +6,7 @@ Imports System.Windows.Forms
 Public Class ExRichTextBox
     Inherits System.Windows.Forms.RichTextBox
     Dim clipboardStr As String = String.Empty
+    Dim clipboardData As DataObject
     Dim pasteFlag As Boolean = False
 
     Private mRelatedElement As MedicalRecordViewRtfItem
@@ -87,10 +88,16 @@ Public Class ExRichTextBox
             If e.Control AndAlso e.KeyCode = Keys.V Then
                 ' The RTF is inserted directly, when the box is editable, and the clipboard is
                 ' then cleared, so the base paste has nothing to insert a second time. OnKeyPress
-                ' puts the text back.
+                ' puts the clipboard back.
                 If Not Me.ReadOnly AndAlso Clipboard.ContainsText(TextDataFormat.Rtf) Then
                     clipboardStr = Clipboard.GetText(TextDataFormat.Rtf)
                     SelectedRtf = clipboardStr
+                    ' Every format is copied first, so OnKeyPress puts all of them back.
+                    Dim pasted As IDataObject = Clipboard.GetDataObject()
+                    clipboardData = New DataObject()
+                    For Each aFormat As String In pasted.GetFormats(False)
+                        clipboardData.SetData(aFormat, pasted.GetData(aFormat, False))
+                    Next
                     Clipboard.Clear()
                     pasteFlag = True
                     e.IsInputKey = True
@@ -107,9 +114,9 @@ Public Class ExRichTextBox
         If e.KeyChar = vbTab Then
             e.Handled = True
         End If
-        ' This restores the clipboard text cleared in OnPreviewKeyDown.
+        ' This restores the clipboard cleared in OnPreviewKeyDown.
         If pasteFlag Then
-            Clipboard.SetText(clipboardStr, TextDataFormat.Rtf)
+            Clipboard.SetDataObject(clipboardData, True)
             pasteFlag = False
         End If
         MyBase.OnKeyPress(e)

@@ -443,8 +443,8 @@ Partial Public Class MedicalRecordRenderer
             End If
 
             Dim location As New Point(rectangle.X, rectangle.Y)
-            location.X = (rectangle.X + If(((rectangle.Width - (image.Width * scaleFactor)) / 2.0!) > 1, 1, 0))
-            location.Y = (rectangle.Y + If(((rectangle.Height - (image.Height * scaleFactor)) / 2.0!) > 1, 1, 0))
+            location.X = CInt(rectangle.X + ((rectangle.Width - (image.Width * scaleFactor)) / 2.0!))
+            location.Y = CInt(rectangle.Y + ((rectangle.Height - (image.Height * scaleFactor)) / 2.0!))
 
             Dim destinationRectangle As New Rectangle(location.X, location.Y, CInt((image.Width * scaleFactor)), CInt((image.Height * scaleFactor)))
             g.DrawImage(image, destinationRectangle)

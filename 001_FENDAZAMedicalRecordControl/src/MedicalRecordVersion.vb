@@ -134,4 +134,12 @@ Public Class MedicalRecordVersion
         End If
         Return True
     End Function
+
+    ''' <summary>
+    ''' Built from the fields Equals compares, leaving out the names, which Equals compares with
+    ''' Nothing and "" as equal.
+    ''' </summary>
+    Public Overrides Function GetHashCode() As Integer
+        Return mVersion Xor mCreateUserID Xor mCreateDate.GetHashCode() Xor mUpdateUserID Xor mUpdateDate.GetHashCode()
+    End Function
 End Class

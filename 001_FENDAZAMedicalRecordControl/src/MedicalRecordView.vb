@@ -1022,7 +1022,9 @@ Public Class MedicalRecordView
         aHeadingText.Append(aPage.Doctor)
 
         '2015.06.17 課題no.62 mod start
-        e.Graphics.DrawString(aHeadingText.ToString, New Font(Me.Font.FontFamily, Me.Font.Size + 0.5F, FontStyle.Regular), Brushes.Black, New Point(aX, aY))
+        Using fontHeading As New Font(Me.Font.FontFamily, Me.Font.Size + 0.5F, FontStyle.Regular)
+            e.Graphics.DrawString(aHeadingText.ToString, fontHeading, Brushes.Black, New Point(aX, aY))
+        End Using
 
         '更新・作成のブロック
         Dim fontHead As Font = New Font(Me.Font.FontFamily, Me.Font.Size + 0.5F, FontStyle.Bold)
@@ -1441,9 +1443,9 @@ Public Class MedicalRecordView
             Invalidate()
         Else
             ' This reduces to the page's top, so the page scrolls to the top of the view. A
-            ' value past Maximum is pulled back to the last reachable position.
+            ' value past the last reachable position is pulled back to it.
             mViewOffset = mViewOffset + Pages(index).Bounds.Top + mViewOffset * -1
-            If mViewOffset > vScrollBar.Maximum Then
+            If mViewOffset > vScrollBar.Maximum - vScrollBar.LargeChange + 1 Then
                 mViewOffset = vScrollBar.Maximum - vScrollBar.LargeChange + 1
             End If
 

@@ -189,6 +189,7 @@ Public Class MedicalRecordViewUtility
             End If
         End With
         Dim result As String = tb.Rtf
+        tb.Dispose()
         tb = Nothing
         Return result
     End Function

@@ -26,7 +26,6 @@ Public Class PageList
 
     Public Sub Add(ByVal item As Page) Implements System.Collections.Generic.ICollection(Of Page).Add
         ' Index is set to the count before adding, so the first page gets 0 and the next gets 1.
-        ' IndexOf relies on this numbering.
         item.Index = Me.mItems.Count
         Me.mItems.Add(item)
     End Sub
@@ -75,9 +74,7 @@ Public Class PageList
     End Sub
 
     Public Function IndexOf(ByVal item As Page) As Integer Implements System.Collections.Generic.IList(Of Page).IndexOf
-        ' Returns the stored Index without searching. Pages placed through the Item setter keep
-        ' their own Index, and Nothing throws.
-        Return item.Index
+        Return Me.mItems.IndexOf(item)
     End Function
 
     Public Sub Insert(ByVal index As Integer, ByVal item As Page) Implements System.Collections.Generic.IList(Of Page).Insert

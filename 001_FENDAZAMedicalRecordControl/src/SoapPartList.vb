@@ -121,8 +121,7 @@ Public Class SoapPartList : Implements IList(Of SoapPart), ICloneable
 
     Public Function IndexOf(ByVal item As SoapPart) As Integer Implements IList(Of SoapPart).IndexOf
 
-        ' Returns the part's Index property, not its position in mParts.
-        Return item.Index
+        Return mParts.IndexOf(item)
 
     End Function
 
