@@ -59,6 +59,9 @@ namespace FENDAZA.Tests
                     Assert.Equal(2, rows.PointToInsertIndex(new Point(c[1].Right - 2, c[1].Top + 2)));
                     Assert.Equal(c.Length, rows.PointToInsertIndex(new Point(c[c.Length - 1].Right + 100, c[c.Length - 1].Top + 2)));
                     Assert.Equal(c.Length, rows.PointToInsertIndex(new Point(5, panel.DisplayRectangle.Height + 50)));
+                    // Right of a later row, the index follows that row's last control.
+                    int rowEnd = Array.FindLastIndex(c, x => x.Top == c[5].Top) + 1;
+                    Assert.Equal(rowEnd, rows.PointToInsertIndex(new Point(panel.DisplayRectangle.Width + 20, c[5].Top + 2)));
                 }
 
             }

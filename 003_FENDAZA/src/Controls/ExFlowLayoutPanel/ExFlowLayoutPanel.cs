@@ -126,9 +126,12 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel
                 return;
             }
 
-            // Only a Move drop reorders; Copy, Link or None effects end here.
+            // Only a Move drop reorders; Copy, Link or None effects end here, releasing the drag
+            // support object, since no drag-leave follows a drop.
             if (e.Effect != DragDropEffects.Move)
             {
+                fdds.Dispose();
+                fdds = null;
                 return;
             }
 

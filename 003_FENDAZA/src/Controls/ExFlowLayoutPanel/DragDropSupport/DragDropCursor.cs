@@ -1,4 +1,5 @@
 using System;
+using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using System.Drawing;
 
@@ -51,7 +52,8 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
                 Point cursorPoint = new Point(canvas.Width / 2, canvas.Height / 2);
                 Cursors.Default.Draw(g, new Rectangle(cursorPoint, Cursors.Default.Size));
                 // The Move cursor is taken before any badge is drawn on the canvas.
-                result.Move = new Cursor(canvas.GetHicon());
+                result.MoveIcon = canvas.GetHicon();
+                result.Move = new Cursor(result.MoveIcon);
 
                 // The plus badge goes on a copy so the Stop badge drawn next is not combined with
                 // it.
@@ -65,16 +67,18 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
                         g2.DrawImageUnscaled(plus, cursorPoint);
                     }
 
-                    result.Copy = new Cursor(bitmap.GetHicon());
+                    result.CopyIcon = bitmap.GetHicon();
+                    result.Copy = new Cursor(result.CopyIcon);
                 }
                 {
                     g.DrawImageUnscaled(stop, cursorPoint);
-                    result.None = new Cursor(canvas.GetHicon());
+                    result.NoneIcon = canvas.GetHicon();
+                    result.None = new Cursor(result.NoneIcon);
                 }
             }
 
-            // The Cursor objects keep their own icon handles, so the source bitmaps can be
-            // disposed here.
+            // The icon handles are copies, so the source bitmaps can be disposed here; the
+            // CursorSet destroys the handles.
             plus.Dispose();
             stop.Dispose();
             canvas.Dispose();
@@ -82,13 +86,20 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
         }
     }
     /// <summary>
-    /// Holds the Move, Copy and None cursors from one conversion; disposing it disposes all three.
+    /// Holds the Move, Copy and None cursors from one conversion; disposing it disposes all three
+    /// and destroys their icon handles, which a Cursor made from a handle does not own.
     /// </summary>
     public sealed class CursorSet : IDisposable
     {
         public Cursor Move;
         public Cursor Copy;
         public Cursor None;
+        internal IntPtr MoveIcon;
+        internal IntPtr CopyIcon;
+        internal IntPtr NoneIcon;
+
+        [DllImport("user32.dll")]
+        private static extern bool DestroyIcon(IntPtr handle);
 
         private bool disposed;
 
@@ -106,6 +117,13 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
                     if (Move != null) Move.Dispose();
                     if (Copy != null) Copy.Dispose();
                     if (None != null) None.Dispose();
+                    // Only Windows hands out icon handles that DestroyIcon releases.
+                    if (Environment.OSVersion.Platform == PlatformID.Win32NT)
+                    {
+                        DestroyIcon(MoveIcon);
+                        DestroyIcon(CopyIcon);
+                        DestroyIcon(NoneIcon);
+                    }
                 }
             }
             disposed = true;

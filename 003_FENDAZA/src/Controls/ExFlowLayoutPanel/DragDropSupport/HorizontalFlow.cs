@@ -45,7 +45,7 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
                 {
                     // Grows the row upward when a taller cell starts higher, keeping the bottom
                     // fixed.
-                    rectangle.Height += cell.Top - rectangle.Y;
+                    rectangle.Height += rectangle.Y - cell.Top;
                     rectangle.Y = cell.Top;
                 }
                 if (rectangle.Bottom < cell.Bottom)
@@ -87,6 +87,11 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
                 {
                     // 列から値を求める
                     i = cellList[i].PointToInsertIndex(p, horizontalFlow.panel.AutoScrollPosition.X);
+                }
+                else
+                {
+                    // Past the row's last cell: insert after it.
+                    i = cellList[cellList.Count - 1].ControlIndex + 1;
                 }
 
                 // ドラッグしているコントロールの位置する場所なら……
