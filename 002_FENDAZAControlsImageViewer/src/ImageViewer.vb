@@ -267,7 +267,9 @@ Public Class ImageViewer
                     cropHeight = e.Y - cropY
                     ' Drawn straight to the screen after Refresh erased the previous rectangle, so
                     ' it is never part of Paint and disappears on the next repaint.
-                    CreateGraphics.DrawRectangle(cropPen, cropX, cropY, cropWidth, cropHeight)
+                    Using g As Graphics = CreateGraphics()
+                        g.DrawRectangle(cropPen, cropX, cropY, cropWidth, cropHeight)
+                    End Using
                 End If
             Catch err As Exception
                 Console.WriteLine(err.Message)
@@ -426,17 +428,18 @@ Public Class ImageViewer
 #Region "CROP"
 
     ''' <summary>
-    ''' Runs on every left press, not only in crop mode, records the anchor corner of the
-    ''' selection and drops the previous selection's size.
+    ''' Runs on every press, not only in crop mode, and drops the previous selection's size; a
+    ''' left press also records the anchor corner of the selection.
     ''' </summary>
     Private Sub ImageViewer_MouseDown(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
         'Cropping
         Try
+            cropWidth = 0
             If e.Button = MouseButtons.Left Then
                 cropX = e.X
                 cropY = e.Y
-                cropWidth = 0
                 ' Set up pen for cropping rectangle
+                If cropPen IsNot Nothing Then cropPen.Dispose()
                 cropPen = New Pen(cropPenColor, cropPenSize)
                 cropPen.DashStyle = DashStyle.DashDotDot
                 Cursor = Cursors.Cross
@@ -451,10 +454,10 @@ Public Class ImageViewer
         Try
             Me.Cursor = Cursors.Default
             Try
-                ' Only a rightward drag since the last press saves: each press and the Cropping
-                ' setter zero cropWidth, so a plain click or a leftward drag leaves it below 1
-                ' and nothing happens.
-                If cropWidth < 1 Then Exit Sub
+                ' Only a drag right and down since the last press saves: each press and the
+                ' Cropping setter zero cropWidth, so a plain click or a leftward or upward drag
+                ' leaves a side below 1 and nothing happens.
+                If cropWidth < 1 OrElse cropHeight < 1 Then Exit Sub
                 Dim cropRect As Rectangle = New Rectangle(cropX, cropY, cropWidth, cropHeight)
                 ' The crop source is the control as rendered, at the displayed scale and with the
                 ' memo panel if shown, so crop coordinates are control pixels and not source-image
@@ -467,6 +470,7 @@ Public Class ImageViewer
                     Draw(g)
                 End Using
 
+                If cropBitmap IsNot Nothing Then cropBitmap.Dispose()
                 cropBitmap = CType(New Bitmap(cropWidth, cropHeight), Bitmap)
                 Using g As Graphics = Graphics.FromImage(cropBitmap)
                     g.InterpolationMode = InterpolationMode.HighQualityBicubic
@@ -474,6 +478,7 @@ Public Class ImageViewer
                     g.CompositingQuality = CompositingQuality.HighQuality
                     g.DrawImage(bmpImage, 0, 0, cropRect, GraphicsUnit.Pixel)
                 End Using
+                bmpImage.Dispose()
 
                 Using sfd As New SaveFileDialog
                     With sfd
@@ -497,15 +502,23 @@ Public Class ImageViewer
 
                         If .ShowDialog = DialogResult.OK Then
                             ' Save with only a path does not choose the encoder from the
-                            ' extension; an in-memory bitmap like this one is written in PNG
-                            ' encoding whatever name is chosen.
-                            cropBitmap.Save(.FileName)
+                            ' extension, so the format follows the chosen name; PNG for the
+                            ' rest, TGA included, which has no encoder.
+                            Dim format As Imaging.ImageFormat = Imaging.ImageFormat.Png
+                            Select Case IO.Path.GetExtension(.FileName).ToLower()
+                                Case ".bmp" : format = Imaging.ImageFormat.Bmp
+                                Case ".gif" : format = Imaging.ImageFormat.Gif
+                                Case ".jpg", ".jepg", ".jpe", ".jif" : format = Imaging.ImageFormat.Jpeg
+                                Case ".tif", ".tiff" : format = Imaging.ImageFormat.Tiff
+                            End Select
+                            cropBitmap.Save(.FileName, format)
                         End If
                     End With
                 End Using
                 Refresh()
             Catch ex As Exception
-                ' Ignore errors
+                ' A failed crop or save is told, so nobody takes it as saved.
+                MessageBox.Show(ex.Message, "切り抜いた画像の保存", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
         Catch ex As Exception
             ' Ignore errors
@@ -522,6 +535,8 @@ Public Class ImageViewer
 #End Region
 
     Private Sub tsmiClear_Click(sender As Object, e As EventArgs) Handles tsmiClear.Click
+        ' The bitmap was built from a file by SetPicture; disposing it releases that file.
+        If Me._Bitmap IsNot Nothing Then Me._Bitmap.Dispose()
         Me._Bitmap = Nothing
         Me.Refresh()
     End Sub
