@@ -180,21 +180,12 @@ Public Class ImageViewerTests
 
             ' A save into a folder that takes no files says it failed.
             target = "/proc/viewer-cut.png"
-            Dim messages As Integer = 0
-            Dim closer As New Timer()
-            closer.Interval = 100
-            AddHandler closer.Tick, Sub(s, e)
-                                        For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
-                                            messages += 1
-                                            box.Close()
-                                        Next
-                                    End Sub
-            closer.Start()
-            Raise(viewer, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 50, 60, 0))
-            Raise(viewer, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, 150, 100, 0))
-            answer.Start()
-            Raise(viewer, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 150, 100, 0))
-            closer.Stop()
+            Dim messages As Integer = CloseMessageBoxes(Sub()
+                                                            Raise(viewer, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 50, 60, 0))
+                                                            Raise(viewer, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, 150, 100, 0))
+                                                            answer.Start()
+                                                            Raise(viewer, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 150, 100, 0))
+                                                        End Sub)
             Assert.NotNull(dialogTitle)
             Assert.Equal(1, messages)
         End Using

@@ -93,19 +93,7 @@ Public Class MedicalRecordViewPrintTests
             view.Measuring = True
             view.Refresh()
 
-            Dim messages As Integer = 0
-            Dim closer As New Timer()
-            closer.Interval = 100
-            AddHandler closer.Tick, Sub(s, e)
-                                        For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
-                                            messages += 1
-                                            box.Close()
-                                        Next
-                                    End Sub
-            closer.Start()
-            view.PrintOnlyImage()
-            closer.Stop()
-            Assert.Equal(1, messages)
+            Assert.Equal(1, CloseMessageBoxes(AddressOf view.PrintOnlyImage))
             Assert.Empty(Application.OpenForms.OfType(Of AcPrintPreviewDialog)())
 
             Click(view, Center(aPage.Remark.SoapParts.Free.Elements(1).Bounds))

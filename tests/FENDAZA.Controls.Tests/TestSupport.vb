@@ -27,6 +27,25 @@ Module TestSupport
         Raise(ctl, "OnMouseUp", New MouseEventArgs(button, 1, pt.X, pt.Y, 0))
     End Sub
 
+    ''' <summary>
+    ''' Runs action while a timer closes every message box it opens, and returns how many it closed.
+    ''' </summary>
+    Function CloseMessageBoxes(action As Action) As Integer
+        Dim messages As Integer = 0
+        Using closer As New Timer()
+            closer.Interval = 100
+            AddHandler closer.Tick, Sub(s, e)
+                                        For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
+                                            messages += 1
+                                            box.Close()
+                                        Next
+                                    End Sub
+            closer.Start()
+            action()
+        End Using
+        Return messages
+    End Function
+
     Function Center(r As Rectangle) As Point
         Return New Point(r.X + r.Width \ 2, r.Y + r.Height \ 2)
     End Function
