@@ -65,7 +65,7 @@ using System.ComponentModel;
             // IsSource is true only while DoDragDrop is blocking, which lets the layout find the
             // dragged control by checking IsSource.
             isSource = true;
-            DragDropEffects de = this.DoDragDrop(data, DragDropEffects.All);
+            this.DoDragDrop(data, DragDropEffects.All);
             isSource = false;
 
             // The tracker is null-checked again after DoDragDrop returns, because the modal drag

@@ -114,7 +114,7 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel
             }
 
 
-            int idx = fdds.PointToInsertIndex(e.X, e.Y);
+            fdds.PointToInsertIndex(e.X, e.Y);
         }
 
         protected override void OnDragDrop(DragEventArgs e)
@@ -195,10 +195,8 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel
         }
         public override string ToString()
         {
-            string s = "{AutoScrollPosition: " + this.AutoScrollPosition.ToString()
+            return "{AutoScrollPosition: " + this.AutoScrollPosition.ToString()
                 + "}, {DisplayRectangle :" + this.DisplayRectangle.ToString() + "}";
-
-            return s;
         }
         /// <summary>
         /// 使用中のリソースをすべてクリーンアップします。

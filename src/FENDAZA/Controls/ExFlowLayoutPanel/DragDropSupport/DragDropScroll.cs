@@ -68,7 +68,7 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
             }
 
             // The nearer edge sets the direction; on a tie it scrolls toward the end.
-            ScrollDirection direction = (ScrollDirection)(p < gap ? ScrollDirection.Up : ScrollDirection.Down);
+            ScrollDirection direction = p < gap ? ScrollDirection.Up : ScrollDirection.Down;
             // The last value a scroll bar can reach; its thumb then ends at Maximum.
             int lastValue = scrollProp.Maximum - scrollProp.LargeChange + 1;
             if (direction == ScrollDirection.Up && scrollProp.Minimum < scrollProp.Value)

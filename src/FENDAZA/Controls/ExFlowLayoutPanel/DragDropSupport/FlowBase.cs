@@ -185,12 +185,12 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
             public int Left { get { return rectangle.X; } set { rectangle.X = value; } }
             public int Right { get { return rectangle.Right; } set { rectangle.Width = value - rectangle.X; } }
 
-            public Cell(int index, Control c, FlowBase fdds)
+            public Cell(int index, Control c, FlowBase flowBase)
             {
                 this.index = index;
                 control = c;
 
-                Point p = fdds.PointToVertualClientPoint(c.Location);
+                Point p = flowBase.PointToVertualClientPoint(c.Location);
                 // The rectangle covers the control plus its margins in scrolled-content
                 // coordinates, so neighbouring cells touch with no gaps.
                 rectangle = new Rectangle(p.X - c.Margin.Left, p.Y - c.Margin.Top, c.Bounds.Width + c.Margin.Horizontal, c.Bounds.Height + c.Margin.Vertical);

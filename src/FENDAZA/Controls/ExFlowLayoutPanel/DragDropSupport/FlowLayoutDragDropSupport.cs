@@ -13,9 +13,9 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
         /// The value PointToInsertIndex returns when a drop would leave the source where it already
         /// is.
         /// </summary>
-        public const int OnSource = -3;
+        public const int OnSource = FlowBase.OnSource;
 
-        private FlowBase fdds;
+        private FlowBase flow;
         private FlowLayoutPanel panel;
 
         private bool disposed = false;
@@ -44,10 +44,10 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
 
             // The flow strategy is rebuilt on every Layout event, since child positions decide
             // which strategy applies.
-            fdds = this.GetFdds();
+            flow = this.CreateFlow();
         }
  
-        private FlowBase GetFdds()
+        private FlowBase CreateFlow()
         {
             if (!panel.HasChildren)
             {
@@ -83,7 +83,7 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
 
             Point vp = PointToVertualClientPoint(p);
 
-            return fdds.PointToInsertIndex(vp);
+            return flow.PointToInsertIndex(vp);
         }
 
         public bool ContainsClientRectangle(DragEventArgs e)
@@ -148,7 +148,7 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
 
         private void panel_Paint(object sender, PaintEventArgs e)
         {
-            fdds.Draw(e);
+            flow.Draw(e);
         }
 
         private void ExFlowLayoutPanel_HandleDestroyed(object sender, EventArgs e)
@@ -169,10 +169,10 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
 
             // The previous strategy is released before it is replaced, so its beam and its
             // resources do not linger.
-            if (fdds != null)
-                fdds.Dispose();
+            if (flow != null)
+                flow.Dispose();
 
-            fdds = this.GetFdds();
+            flow = this.CreateFlow();
         }
 
         #region IDisposable メンバ
@@ -205,10 +205,10 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
                         panel = null;
                     }
 
-                    if (fdds != null)
+                    if (flow != null)
                     {
-                        fdds.Dispose();
-                        fdds = null;
+                        flow.Dispose();
+                        flow = null;
                     }
                 }
             }

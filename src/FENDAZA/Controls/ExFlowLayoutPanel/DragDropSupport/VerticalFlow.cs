@@ -43,7 +43,7 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
             if (index == sourceIndex || index == sourceIndex + 1)
             {
                 beam.Erase(panel);
-                return -3;
+                return OnSource;
             }
             else
             {
@@ -92,10 +92,10 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
             {
                 // Worked example: Top 100, Height 20 and diffY -30 give 140; a point above 140
                 // inserts before this cell.
-                int harfTop = (control.Bounds.Height / 2
+                int halfTop = (control.Bounds.Height / 2
                     + control.Bounds.Top - diffY);
 
-                if (p.Y < harfTop)
+                if (p.Y < halfTop)
                     return index;
                 else
                     return index + 1;
@@ -175,11 +175,6 @@ namespace FENDAZA.Controls.ExFlowLayoutPanel.DragDropSupport
 
         protected override void PaintCell(PaintEventArgs e)
         {
-            VCell vcell;
-            foreach (Cell cell in cellArray)
-            {
-                vcell = (VCell)cell;
-            }
         }
 
         private void CreateTable()
