@@ -72,9 +72,9 @@ Public Class MedicalRecordView
     Friend mSEyOffset As Integer
     Friend mSWxOffset As Integer     '左下のグリップを選択した場合の、マウスの位置と枠の左下の差分値
     Friend mSWyOffset As Integer
-    Friend mCenteralXOffset As Integer    '枠の中を選択した場合の、マウスの位置と枠の，差分値
+    Friend mCentralXOffset As Integer    '枠の中を選択した場合の、マウスの位置と枠の，差分値
     Friend mCentralYOffset As Integer
-    Friend storedOposite As Point
+    Friend storedOpposite As Point
 
     Private mDirty As Boolean
     Private mActivePageIndex As Integer
@@ -106,7 +106,7 @@ Public Class MedicalRecordView
     Private mPrintPageRect As Rectangle
     Private mPrintMedicalNo As String
     Private mPrintPatientName As String
-    Private mMedicalReocrdIDs As List(Of Integer)
+    Private mMedicalRecordIDs As List(Of Integer)
     Private mMeasuring As Boolean
 #End Region
 
@@ -422,8 +422,7 @@ Public Class MedicalRecordView
     End Sub
 
     Private Sub RichTextBox_MouseWheel(ByVal sender As Object, ByVal e As MouseEventArgs)
-        If Not vScrollBar.Visible Then
-        Else
+        If vScrollBar.Visible Then
             StartScroll()
             ' One wheel notch (Delta 120) moves by SmallChange, and a positive Delta scrolls
             ' up. With SmallChange 20, two notches down (Delta -240) add 40 to the offset.
@@ -461,8 +460,7 @@ Public Class MedicalRecordView
     ''' Same clamping as RichTextBox_MouseWheel, without moving the editing box.
     ''' </summary>
     Protected Overrides Sub OnMouseWheel(ByVal e As MouseEventArgs)
-        If Not vScrollBar.Visible Then
-        Else
+        If vScrollBar.Visible Then
             StartScroll()
             Dim newValue As Integer = CInt(mViewOffset - (e.Delta / 120) * vScrollBar.SmallChange)
 
@@ -498,7 +496,7 @@ Public Class MedicalRecordView
             Return False
         End If
 
-        Dim pageBounds As Rectangle = mLayoutManager.GetPageBounds(pageIndex)
+        mLayoutManager.GetPageBounds(pageIndex)
         Return True
     End Function
 
@@ -687,50 +685,46 @@ Public Class MedicalRecordView
             mRichTextBox.[Select]()
             mRichTextBox.BringToFront()
         Else
-            Dim pointClickedPosition As Point = New Point(e.Location.X, e.Location.Y)
-            Dim rectNWFrame As Rectangle = New Rectangle() 'Gripの位置調整
-            Dim rectNEFrame As Rectangle = New Rectangle()
-            Dim rectSWFrame As Rectangle = New Rectangle()
-            Dim rectSEFrame As Rectangle = New Rectangle()
+            Dim pointClickedPosition As Point = e.Location
 
             ' Grip rectangles are kept in content coordinates and shifted the same way before
             ' the hit test.
-            rectNWFrame = New Rectangle(mNWRect.X, mNWRect.Y + ViewOffset * -1, mNWRect.Width, mNWRect.Height)
-            rectNEFrame = New Rectangle(mNERect.X, mNERect.Y + ViewOffset * -1, mNERect.Width, mNERect.Height)
-            rectSWFrame = New Rectangle(mSWRect.X, mSWRect.Y + ViewOffset * -1, mSWRect.Width, mSWRect.Height)
-            rectSEFrame = New Rectangle(mSERect.X, mSERect.Y + ViewOffset * -1, mSERect.Width, mSERect.Height)
+            Dim rectNWFrame As New Rectangle(mNWRect.X, mNWRect.Y + ViewOffset * -1, mNWRect.Width, mNWRect.Height) 'Gripの位置調整
+            Dim rectNEFrame As New Rectangle(mNERect.X, mNERect.Y + ViewOffset * -1, mNERect.Width, mNERect.Height)
+            Dim rectSWFrame As New Rectangle(mSWRect.X, mSWRect.Y + ViewOffset * -1, mSWRect.Width, mSWRect.Height)
+            Dim rectSEFrame As New Rectangle(mSERect.X, mSERect.Y + ViewOffset * -1, mSERect.Width, mSERect.Height)
 
             ' Only one grip is taken per click; the first rectangle containing the point wins,
-            ' in NW, NE, SW, SE order. storedOposite keeps the corner opposite the grabbed
+            ' in NW, NE, SW, SE order. storedOpposite keeps the corner opposite the grabbed
             ' grip, in the parent's coordinates.
             If rectNWFrame.Contains(pointClickedPosition) Then
                 mNWSelected = True
                 mNWxOffset = pointClickedPosition.X
                 mNWyOffset = pointClickedPosition.Y
-                storedOposite.X = Me.Location.X + Me.Width
-                storedOposite.Y = Me.Location.Y + Me.Height
+                storedOpposite.X = Me.Location.X + Me.Width
+                storedOpposite.Y = Me.Location.Y + Me.Height
             ElseIf rectNEFrame.Contains(pointClickedPosition) Then
                 mNESelected = True
                 mNExOffset = Me.Width - pointClickedPosition.X 'NEは座標原点から反転座標で測ってるので（内部は正側）符号を反転する必要がある
                 mNEyOffset = pointClickedPosition.Y
-                storedOposite.X = Me.Location.X
-                storedOposite.Y = Me.Location.Y + Me.Height
+                storedOpposite.X = Me.Location.X
+                storedOpposite.Y = Me.Location.Y + Me.Height
             ElseIf rectSWFrame.Contains(pointClickedPosition) Then
                 mSWSelected = True
                 mSWxOffset = pointClickedPosition.X
                 ' The SW grip measures y from the bottom edge.
                 mSWyOffset = Me.Height - pointClickedPosition.Y
-                storedOposite.X = Me.Location.X + Me.Width
-                storedOposite.Y = Me.Location.Y
+                storedOpposite.X = Me.Location.X + Me.Width
+                storedOpposite.Y = Me.Location.Y
             ElseIf rectSEFrame.Contains(pointClickedPosition) Then
-                ' The SE grip records both offsets from the top left and leaves storedOposite
+                ' The SE grip records both offsets from the top left and leaves storedOpposite
                 ' unchanged.
                 mSESelected = True
                 mSExOffset = pointClickedPosition.X
                 mSEyOffset = pointClickedPosition.Y
             Else
                 ' A click off the grips records its offset within the frame.
-                mCenteralXOffset = pointClickedPosition.X
+                mCentralXOffset = pointClickedPosition.X
                 mCentralYOffset = pointClickedPosition.Y
             End If
 
@@ -821,7 +815,7 @@ Public Class MedicalRecordView
         mPrintPatientName = patientName
         ' Needs one id per examination date for PrintPage to find every record. Without ids,
         ' each record is found by its examination date.
-        mMedicalReocrdIDs = medicalIds
+        mMedicalRecordIDs = medicalIds
         mFlgPrint2 = flg
 
         mPrintPreviewDialog = New AcPrintPreviewDialog()
@@ -852,7 +846,7 @@ Public Class MedicalRecordView
         mExaminationDates = examinationDates
         mPrintMedicalNo = medicalNo
         mPrintPatientName = patientName
-        mMedicalReocrdIDs = lstMedicalId
+        mMedicalRecordIDs = lstMedicalId
         mFlgPrint2 = flg
 
         mPrintPreviewDialog = New AcPrintPreviewDialog()
@@ -884,7 +878,7 @@ Public Class MedicalRecordView
         mExaminationDates = examinationDates
         mPrintMedicalNo = medicalNo
         mPrintPatientName = patientName
-        mMedicalReocrdIDs = medicalIds
+        mMedicalRecordIDs = medicalIds
         mFlgPrint2 = flg
 
         mPrintPreviewDialog = New AcPrintPreviewDialog()
@@ -917,11 +911,11 @@ Public Class MedicalRecordView
     ''' </summary>
     Private Sub PrintPage(ByVal sender As Object, ByVal e As Printing.PrintPageEventArgs)
         If printRemainFlag = False Then
-            ' mMedicalReocrdIDs, when given, is indexed by mPrintToPage up to mPrintToPages - 1,
+            ' mMedicalRecordIDs, when given, is indexed by mPrintToPage up to mPrintToPages - 1,
             ' so it must hold at least as many ids as there were examination dates; without it
             ' the examination date picks the page. Only the first page with the id or date is
             ' drawn. If no page has it, this sheet stays without notes and the next one follows.
-            For Each aPage As Page In (From p As Page In Pages Where If(mMedicalReocrdIDs Is Nothing, p.ExaminationDate = mExaminationDates(mPrintToPage), p.Medicalrecord72Id = mMedicalReocrdIDs(mPrintToPage)))
+            For Each aPage As Page In (From p As Page In Pages Where If(mMedicalRecordIDs Is Nothing, p.ExaminationDate = mExaminationDates(mPrintToPage), p.Medicalrecord72Id = mMedicalRecordIDs(mPrintToPage)))
                 ' A new record always starts at its first SOAP part and first element.
                 whichSoapPart = 0
                 whichItem = 0
@@ -962,7 +956,7 @@ Public Class MedicalRecordView
     Private Sub PrintPage2(ByVal sender As Object, ByVal e As Printing.PrintPageEventArgs)
         ' One sheet per id. DrawPage runs in the unsplit mode, which never sets
         ' needNextPageFlag.
-        For Each aPage As Page In (From p As Page In Pages Where If(mMedicalReocrdIDs Is Nothing, p.ExaminationDate = mExaminationDates(mPrintToPage), p.Medicalrecord72Id = mMedicalReocrdIDs(mPrintToPage)))
+        For Each aPage As Page In (From p As Page In Pages Where If(mMedicalRecordIDs Is Nothing, p.ExaminationDate = mExaminationDates(mPrintToPage), p.Medicalrecord72Id = mMedicalRecordIDs(mPrintToPage)))
             DrawPage(aPage, e, False)
             Exit For
         Next
@@ -973,7 +967,7 @@ Public Class MedicalRecordView
         If printRemainFlag = False Then
             ' Same flow as PrintPage, but records are looked up in the PageList given to
             ' PrintPreview73 instead of Pages.
-            For Each aPage As Page In (From p As Page In mPages73 Where If(mMedicalReocrdIDs Is Nothing, p.ExaminationDate = mExaminationDates(mPrintToPage), p.Medicalrecord72Id = mMedicalReocrdIDs(mPrintToPage)))
+            For Each aPage As Page In (From p As Page In mPages73 Where If(mMedicalRecordIDs Is Nothing, p.ExaminationDate = mExaminationDates(mPrintToPage), p.Medicalrecord72Id = mMedicalRecordIDs(mPrintToPage)))
                 whichSoapPart = 0
                 whichItem = 0
                 DrawPage(aPage, e, True)
@@ -1032,34 +1026,34 @@ Public Class MedicalRecordView
             ' The right-hand header block is four fixed columns from PageRightBounds.X + 5:
             ' label 40 wide, date 160, time 50 and user 90. For X = 400 the columns start at
             ' 405, 445, 605 and 655. Rows are 18 high.
-            Dim pgrect6 As Rectangle = New Rectangle(aPrintForm.PageRightBounds.X + 5, aY, 40, 18)
-            Dim pgrect1 As Rectangle = New Rectangle(pgrect6.Right, aY, 160, 18)
-            Dim pgrect2 As Rectangle = New Rectangle(pgrect1.Right, aY, 50, 18)
-            Dim pgrect3 As Rectangle = New Rectangle(pgrect2.Right, aY, 90, 18)
+            Dim labelRect As Rectangle = New Rectangle(aPrintForm.PageRightBounds.X + 5, aY, 40, 18)
+            Dim dateRect As Rectangle = New Rectangle(labelRect.Right, aY, 160, 18)
+            Dim timeRect As Rectangle = New Rectangle(dateRect.Right, aY, 50, 18)
+            Dim userRect As Rectangle = New Rectangle(timeRect.Right, aY, 90, 18)
             Dim sf As New StringFormat
             Try
                 sf.Alignment = StringAlignment.Near
                 sf.FormatFlags = StringFormatFlags.NoWrap
                 sf.LineAlignment = StringAlignment.Near
 
-                e.Graphics.DrawString("作成:", fontHead, Brushes.Black, New Rectangle(pgrect6.X, aY, pgrect6.Width, pgrect6.Height), sf)
+                e.Graphics.DrawString("作成:", fontHead, Brushes.Black, New Rectangle(labelRect.X, aY, labelRect.Width, labelRect.Height), sf)
 
                 sf.LineAlignment = StringAlignment.Near
 
-                e.Graphics.DrawString(aPage.CreateDate.ToString("yyyy年MM月dd日 (ddd)"), fontHead, Brushes.Black, New Rectangle(pgrect1.X, aY, pgrect1.Width, pgrect1.Height), sf)
-                e.Graphics.DrawString(aPage.CreateDate.ToString("HH:mm"), fontHead, Brushes.Black, New Rectangle(pgrect2.X, aY, pgrect2.Width, pgrect2.Height), sf)
-                e.Graphics.DrawString(aPage.CreateUserName, fontHead, Brushes.Black, New Rectangle(pgrect3.X, aY, pgrect3.Width, pgrect3.Height), sf)
+                e.Graphics.DrawString(aPage.CreateDate.ToString("yyyy年MM月dd日 (ddd)"), fontHead, Brushes.Black, New Rectangle(dateRect.X, aY, dateRect.Width, dateRect.Height), sf)
+                e.Graphics.DrawString(aPage.CreateDate.ToString("HH:mm"), fontHead, Brushes.Black, New Rectangle(timeRect.X, aY, timeRect.Width, timeRect.Height), sf)
+                e.Graphics.DrawString(aPage.CreateUserName, fontHead, Brushes.Black, New Rectangle(userRect.X, aY, userRect.Width, userRect.Height), sf)
 
                 aY += 18
                 sf.LineAlignment = StringAlignment.Near
 
-                e.Graphics.DrawString("更新:", fontHead, Brushes.Black, New Rectangle(pgrect6.X, aY, pgrect6.Width, pgrect6.Height), sf)
+                e.Graphics.DrawString("更新:", fontHead, Brushes.Black, New Rectangle(labelRect.X, aY, labelRect.Width, labelRect.Height), sf)
 
                 sf.LineAlignment = StringAlignment.Near
 
-                e.Graphics.DrawString(aPage.UpdateDate.ToString("yyyy年MM月dd日 (ddd)"), fontHead, Brushes.Black, New Rectangle(pgrect1.X, aY, pgrect1.Width, pgrect1.Height), sf)
-                e.Graphics.DrawString(aPage.UpdateDate.ToString("HH:mm"), fontHead, Brushes.Black, New Rectangle(pgrect2.X, aY, pgrect2.Width, pgrect2.Height), sf)
-                e.Graphics.DrawString(aPage.UpdateUserName, fontHead, Brushes.Black, New Rectangle(pgrect3.X, aY, pgrect3.Width, pgrect3.Height), sf)
+                e.Graphics.DrawString(aPage.UpdateDate.ToString("yyyy年MM月dd日 (ddd)"), fontHead, Brushes.Black, New Rectangle(dateRect.X, aY, dateRect.Width, dateRect.Height), sf)
+                e.Graphics.DrawString(aPage.UpdateDate.ToString("HH:mm"), fontHead, Brushes.Black, New Rectangle(timeRect.X, aY, timeRect.Width, timeRect.Height), sf)
+                e.Graphics.DrawString(aPage.UpdateUserName, fontHead, Brushes.Black, New Rectangle(userRect.X, aY, userRect.Width, userRect.Height), sf)
 
                 ' The reception row is added only for minor version 2 with the option on.
                 ' DateTime.MinValue is treated as no visit time and leaves the row with its
@@ -1069,24 +1063,24 @@ Public Class MedicalRecordView
 
                     sf.LineAlignment = StringAlignment.Near
 
-                    e.Graphics.DrawString("受付:", fontHead, Brushes.Black, New Rectangle(pgrect6.X, aY, pgrect6.Width, pgrect6.Height), sf)
+                    e.Graphics.DrawString("受付:", fontHead, Brushes.Black, New Rectangle(labelRect.X, aY, labelRect.Width, labelRect.Height), sf)
 
                     If aPage.VisitTime <> DateTime.MinValue Then
                         sf.LineAlignment = StringAlignment.Near
 
-                        e.Graphics.DrawString(aPage.VisitTime.ToString("yyyy年MM月dd日 (ddd)"), fontHead, Brushes.Black, New Rectangle(pgrect1.X, aY, pgrect1.Width, pgrect1.Height), sf)
-                        e.Graphics.DrawString(aPage.VisitTime.ToString("HH:mm"), fontHead, Brushes.Black, New Rectangle(pgrect2.X, aY, pgrect2.Width, pgrect2.Height), sf)
+                        e.Graphics.DrawString(aPage.VisitTime.ToString("yyyy年MM月dd日 (ddd)"), fontHead, Brushes.Black, New Rectangle(dateRect.X, aY, dateRect.Width, dateRect.Height), sf)
+                        e.Graphics.DrawString(aPage.VisitTime.ToString("HH:mm"), fontHead, Brushes.Black, New Rectangle(timeRect.X, aY, timeRect.Width, timeRect.Height), sf)
 
                     End If
                 End If
             Finally
                 If sf IsNot Nothing Then
-                    CType(sf, IDisposable).Dispose()
+                    sf.Dispose()
                 End If
             End Try
         Finally
             If fontHead IsNot Nothing Then
-                CType(fontHead, IDisposable).Dispose()
+                fontHead.Dispose()
             End If
 
         End Try
@@ -1173,7 +1167,7 @@ Public Class MedicalRecordView
 
                 ' printSOAP draws the part title at most once per sheet. Because this flag is
                 ' local, a part continued on a new sheet gets its title again.
-                Dim notPrint As Boolean = False 'for文でFreeが二回が一回印刷に修正
+                Dim titlePrinted As Boolean = False 'for文でFreeが二回が一回印刷に修正
 
                 For partItem = partNow To aPage.Remark.SoapParts.ElementAt(soapIndex).Elements.Count - 1
                     ' Cleared for each element, so only an overflow of the element being drawn
@@ -1192,7 +1186,7 @@ Public Class MedicalRecordView
                         ' the sheet bottom.
                         If aY + strSize.Height + 30 <= aPrintForm.PageBound.Bottom Then
 
-                            notPrint = printSOAP(notPrint, e, aTitle, aX, aY)
+                            titlePrinted = printSOAP(titlePrinted, e, aTitle, aX, aY)
 
                             strSize = e.Graphics.MeasureString(CType(soapElement, MedicalRecordViewRtfItem).Text, fontSmall, aPrintForm.PageLeftBounds.Width - 30, soapStringFormat)
                             e.Graphics.DrawString(CType(soapElement, MedicalRecordViewRtfItem).Text, Me.fontSmall, Brushes.Black, New Rectangle(aX + 30, aY, aPrintForm.PageLeftBounds.Width - 30, CInt(strSize.Height + 30)), soapStringFormat)
@@ -1202,7 +1196,7 @@ Public Class MedicalRecordView
                             '改ページの処理
                             Dim partText As String = BinSearchString(CType(soapElement, MedicalRecordViewRtfItem).Text, e, aPrintForm.PageBound.Bottom - aY)
                             If strLenMark <> 0 Then
-                                notPrint = printSOAP(notPrint, e, aTitle, aX, aY)
+                                titlePrinted = printSOAP(titlePrinted, e, aTitle, aX, aY)
                             End If
                             strSize = e.Graphics.MeasureString(partText, fontSmall, aPrintForm.PageLeftBounds.Width - 30, soapStringFormat)
                             e.Graphics.DrawString(partText, Me.fontSmall, Brushes.Black, New Rectangle(aX + 30, aY, aPrintForm.PageLeftBounds.Width - 30, CInt(strSize.Height + 30)), soapStringFormat)
@@ -1221,7 +1215,7 @@ Public Class MedicalRecordView
                         Dim strSize As SizeF = e.Graphics.MeasureString(CType(soapElement, MedicalRecordViewRtfItem).Text.Substring(strLenMark), fontSmall, aPrintForm.PageLeftBounds.Width - 30)
                         If aY + strSize.Height + 30 <= aPrintForm.PageBound.Bottom Then
 
-                            notPrint = printSOAP(notPrint, e, aTitle, aX, aY)
+                            titlePrinted = printSOAP(titlePrinted, e, aTitle, aX, aY)
                             strSize = e.Graphics.MeasureString(CType(soapElement, MedicalRecordViewRtfItem).Text.Substring(strLenMark), fontSmall, aPrintForm.PageLeftBounds.Width - 30, soapStringFormat)
                             e.Graphics.DrawString(CType(soapElement, MedicalRecordViewRtfItem).Text.Substring(strLenMark), Me.fontSmall, Brushes.Black, New Rectangle(aX + 30, aY, aPrintForm.PageLeftBounds.Width - 30, CInt(strSize.Height + 30)), soapStringFormat)
                             aY = CInt(aY + (strSize.Height + 30))
@@ -1231,16 +1225,16 @@ Public Class MedicalRecordView
                             strLenMark = 0
                         Else
                             '改ページの処理
-                            Dim partNowSaved As Integer = strLenMark
+                            Dim strLenMarkSaved As Integer = strLenMark
                             Dim partText As String = BinSearchString(CType(soapElement, MedicalRecordViewRtfItem).Text.Substring(strLenMark), e, aPrintForm.PageBound.Bottom - aY)
 
                             If strLenMark <> 0 Then
-                                notPrint = printSOAP(notPrint, e, aTitle, aX, aY)
+                                titlePrinted = printSOAP(titlePrinted, e, aTitle, aX, aY)
                             End If
                             strSize = e.Graphics.MeasureString(partText, fontSmall, aPrintForm.PageLeftBounds.Width - 30, soapStringFormat)
 
                             e.Graphics.DrawString(partText, Me.fontSmall, Brushes.Black, New Rectangle(aX + 30, aY, aPrintForm.PageLeftBounds.Width - 30, CInt(strSize.Height + 30)), soapStringFormat)    'strBoxLimitが最後一行の時、出てる文字が最後一行と、ダブりの不具合
-                            strLenMark += partNowSaved
+                            strLenMark += strLenMarkSaved
 
                             currentPage = aPage
                             printRemainFlag = True
@@ -1254,7 +1248,7 @@ Public Class MedicalRecordView
                             aY + (CType(aPage.Remark.SoapParts.ElementAt(soapIndex).Elements(partItem), MedicalRecordViewImageItem).Image.Height * (CType(aPrintForm.PageLeftBounds.Width - 40, Single) / CType(CType(soapElement, MedicalRecordViewImageItem).Image.Width, Single))) <= aPrintForm.PageBound.Bottom Then
                         ' An image that fits below aY is drawn whole. Images are never split
                         ' across sheets.
-                        notPrint = printSOAP(notPrint, e, aTitle, aX, aY)
+                        titlePrinted = printSOAP(titlePrinted, e, aTitle, aX, aY)
                         Dim scaleRate As Single = CType(aPrintForm.PageLeftBounds.Width - 40, Single) / CType(CType(soapElement, MedicalRecordViewImageItem).Image.Width, Single)
                         Dim imageRect As Rectangle = New Rectangle(aX + 30, aY, CInt(CType(soapElement, MedicalRecordViewImageItem).Image.Width * scaleRate), CInt(CType(soapElement, MedicalRecordViewImageItem).Image.Height * scaleRate))
 
@@ -1269,7 +1263,7 @@ Public Class MedicalRecordView
                         ' anyway at the current position. Without this branch it would be
                         ' deferred on every sheet, needNextPageFlag would stay set, and the
                         ' job would never end.
-                        notPrint = printSOAP(notPrint, e, aTitle, aX, aY)
+                        titlePrinted = printSOAP(titlePrinted, e, aTitle, aX, aY)
                         Dim scaleRate As Single = CType(aPrintForm.PageLeftBounds.Width - 40, Single) / CType(CType(soapElement, MedicalRecordViewImageItem).Image.Width, Single)
                         Dim imageRect As Rectangle = New Rectangle(aX + 30, aY, CInt(CType(soapElement, MedicalRecordViewImageItem).Image.Width * scaleRate), CInt(CType(soapElement, MedicalRecordViewImageItem).Image.Height * scaleRate)) '大きい写真の対策
                         DrawImage(CType(soapElement, MedicalRecordViewImageItem).Image, imageRect, e.Graphics, Color.White)
@@ -1378,7 +1372,7 @@ Public Class MedicalRecordView
             End If
         Finally
             If sf IsNot Nothing Then
-                CType(sf, IDisposable).Dispose()
+                sf.Dispose()
             End If
         End Try
 
@@ -1412,7 +1406,7 @@ Public Class MedicalRecordView
             g.DrawString(stringToWrite, fontSmall, Brushes.Black, layoutRect, sf)
         Finally
             If sf IsNot Nothing Then
-                CType(sf, IDisposable).Dispose()
+                sf.Dispose()
             End If
         End Try
 
@@ -1442,9 +1436,9 @@ Public Class MedicalRecordView
 
             Invalidate()
         Else
-            ' This reduces to the page's top, so the page scrolls to the top of the view. A
-            ' value past the last reachable position is pulled back to it.
-            mViewOffset = mViewOffset + Pages(index).Bounds.Top + mViewOffset * -1
+            ' The page scrolls to the top of the view. A value past the last reachable
+            ' position is pulled back to it.
+            mViewOffset = Pages(index).Bounds.Top
             If mViewOffset > vScrollBar.Maximum - vScrollBar.LargeChange + 1 Then
                 mViewOffset = vScrollBar.Maximum - vScrollBar.LargeChange + 1
             End If
@@ -1523,31 +1517,31 @@ Public Class MedicalRecordView
             If (aBitmap.Height > aBitmap.Width) Then
                 ' A 2000 x 3000 image on a 780 x 1070 printable area gives ratios 0.39 and
                 ' 0.357. The smaller wins, so it prints about 713 x 1070.
-                Dim aWidthRate As Single = CType(e.PageSettings.PrintableArea.Width / aBitmap.Width, Single)
-                Dim aHeightRate As Single = CType(e.PageSettings.PrintableArea.Height / aBitmap.Height, Single)
+                Dim aWidthRate As Single = e.PageSettings.PrintableArea.Width / aBitmap.Width
+                Dim aHeightRate As Single = e.PageSettings.PrintableArea.Height / aBitmap.Height
                 drawRate = If(aWidthRate > aHeightRate, aHeightRate, aWidthRate)
                 ' Offsets are half the spare width and height of the page.
                 aX = CInt(Math.Floor(e.PageBounds.Width - aBitmap.Width * drawRate) / 2)
                 aY = CInt(Math.Floor(e.PageBounds.Height - aBitmap.Height * drawRate) / 2)
             Else
                 '横の写真(写真の横の長さが大きい場合、写真の横幅は印刷領域の長い方、写真の高さは印刷領域の短い方、にあわせる）
-                Dim aWidthRate As Single = CType(e.PageSettings.PrintableArea.Height / aBitmap.Width, Single)
-                Dim aHeightRate As Single = CType(e.PageSettings.PrintableArea.Width / aBitmap.Height, Single)
+                Dim aWidthRate As Single = e.PageSettings.PrintableArea.Height / aBitmap.Width
+                Dim aHeightRate As Single = e.PageSettings.PrintableArea.Width / aBitmap.Height
                 drawRate = If(aWidthRate > aHeightRate, aHeightRate, aWidthRate)
                 aX = CInt(Math.Floor(e.PageBounds.Width - aBitmap.Width * drawRate) / 2)
                 aY = CInt(Math.Floor(e.PageBounds.Height - aBitmap.Height * drawRate) / 2)
             End If
-            e.Graphics.DrawImage(aBitmap, CSng(aX), CSng(aY), CType(aBitmap.Width * drawRate, Single), CType(aBitmap.Height * drawRate, Single))
+            e.Graphics.DrawImage(aBitmap, CSng(aX), CSng(aY), aBitmap.Width * drawRate, aBitmap.Height * drawRate)
         End Using
     End Sub
 
     Public Sub RefreshEx()
         ' Visibility is restored afterwards, so the call only resets the offset to zero and
         ' repaints.
-        Dim oldVisibled As Boolean = vScrollBar.Visible
+        Dim oldVisible As Boolean = vScrollBar.Visible
 
         vScrollBar.Visible = True
         ForceScrollZero()
-        vScrollBar.Visible = oldVisibled
+        vScrollBar.Visible = oldVisible
     End Sub
 End Class
