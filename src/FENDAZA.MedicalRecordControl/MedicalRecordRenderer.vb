@@ -69,26 +69,23 @@ Partial Public Class MedicalRecordRenderer
         ' read, so the visibility test uses positions from this pass.
         mMedicalRecordView.LayoutManager.Update(g)
 
-        Using enumerator As IEnumerator(Of Page) = mMedicalRecordView.Pages.GetEnumerator
-            Do While enumerator.MoveNext
-                Dim aPage As Page = enumerator.Current
-                ' Pages above the top edge or below the view height are skipped. Top and
-                ' Bottom are compared directly against 0 and the view height. Elsewhere,
-                ' Bounds.Y and HeaderBounds.Y get ViewOffset subtracted before drawing.
-                If (aPage.Bottom < 0) OrElse (aPage.Top > mMedicalRecordView.Height) Then
-                    Continue Do
-                End If
+        For Each aPage As Page In mMedicalRecordView.Pages
+            ' Pages above the top edge or below the view height are skipped. Top and
+            ' Bottom are compared directly against 0 and the view height. Elsewhere,
+            ' Bounds.Y and HeaderBounds.Y get ViewOffset subtracted before drawing.
+            If (aPage.Bottom < 0) OrElse (aPage.Top > mMedicalRecordView.Height) Then
+                Continue For
+            End If
 
-                ' Header colors are chosen per page and kept in CustomBackColor and
-                ' CustomForeColor, which the header, version and prescription header read
-                ' later. They must be assigned before DrawPage. A color whose ToArgb is 0
-                ' (fully transparent black) counts as unset and falls back to RGB 66,85,121
-                ' with white text.
-                Me.CustomBackColor = If(aPage.HeaderBackColor.ToArgb = 0, Color.FromArgb(CInt(&H42), CInt(&H55), CInt(&H79)), aPage.HeaderBackColor)
-                Me.CustomForeColor = If(aPage.HeaderForeColor.ToArgb = 0, Color.White, aPage.HeaderForeColor)
-                Me.DrawPage(aPage, g)
-            Loop
-        End Using
+            ' Header colors are chosen per page and kept in CustomBackColor and
+            ' CustomForeColor, which the header, version and prescription header read
+            ' later. They must be assigned before DrawPage. A color whose ToArgb is 0
+            ' (fully transparent black) counts as unset and falls back to the page header
+            ' background colour with white text.
+            Me.CustomBackColor = If(aPage.HeaderBackColor.ToArgb = 0, MedicalRecordRenderer.ColorTable.PageHeaderBackgroundColor, aPage.HeaderBackColor)
+            Me.CustomForeColor = If(aPage.HeaderForeColor.ToArgb = 0, Color.White, aPage.HeaderForeColor)
+            Me.DrawPage(aPage, g)
+        Next
     End Sub
 
     Protected Overridable Sub DrawBackground(ByVal g As Graphics)
@@ -101,11 +98,9 @@ Partial Public Class MedicalRecordRenderer
         Me.DrawPageBackground(aPage, g)
         Me.DrawPageHeader(aPage, g)
 
-        Using enumerator As IEnumerator(Of Section) = aPage.Sections.GetEnumerator
-            Do While enumerator.MoveNext
-                Me.DrawSection(enumerator.Current, g)
-            Loop
-        End Using
+        For Each aSection As Section In aPage.Sections
+            Me.DrawSection(aSection, g)
+        Next
 
         '' page bottom line
         Using pen As New Pen(MedicalRecordRenderer.ColorTable.PageBottomLineColor)
@@ -142,10 +137,10 @@ Partial Public Class MedicalRecordRenderer
         If Not mMedicalRecordView.AllowEdit Then
 
             Dim y As Integer
-            Dim rx As Rectangle
-            Dim rx2 As Rectangle
-            Dim rx3 As Rectangle
-            Dim rx4 As Rectangle
+            Dim labelRect As Rectangle
+            Dim dateRect As Rectangle
+            Dim timeRect As Rectangle
+            Dim userRect As Rectangle
 
             Using p As New Pen(Brushes.White)
                 p.DashStyle = Drawing2D.DashStyle.Dot
@@ -158,10 +153,10 @@ Partial Public Class MedicalRecordRenderer
 
             ' Four right-aligned boxes on the same 18 px row hold the label, date, time and
             ' user. They are placed from the header's right edge, so they track its width.
-            rx = New Rectangle(aPage.HeaderBounds.Right - 312, y, 40, 18)
-            rx2 = New Rectangle(aPage.HeaderBounds.Right - 270, y, 140, 18)
-            rx3 = New Rectangle(aPage.HeaderBounds.Right - 135, y, 45, 18)
-            rx4 = New Rectangle(aPage.HeaderBounds.Right - 100, y, 90, 18)
+            labelRect = New Rectangle(aPage.HeaderBounds.Right - 312, y, 40, 18)
+            dateRect = New Rectangle(aPage.HeaderBounds.Right - 270, y, 140, 18)
+            timeRect = New Rectangle(aPage.HeaderBounds.Right - 135, y, 45, 18)
+            userRect = New Rectangle(aPage.HeaderBounds.Right - 100, y, 90, 18)
 
             ' Font(family, size) gives a regular-style font, so any bold or italic on the
             ' view's font is not carried over. The same applies in the other header and
@@ -224,30 +219,30 @@ Partial Public Class MedicalRecordRenderer
                     '' Date
                     sf.LineAlignment = StringAlignment.Near
 
-                    g.DrawString("作成:", f, fw, New Rectangle(rx.X, y, rx.Width, rx.Height), sf)
+                    g.DrawString("作成:", f, fw, New Rectangle(labelRect.X, y, labelRect.Width, labelRect.Height), sf)
 
                     sf.LineAlignment = StringAlignment.Near
-                    g.DrawString(aPage.CreateDate.ToString("yyyy年MM月dd日 (ddd)"), f, fw, New Rectangle(rx2.X, y, rx2.Width, rx2.Height), sf)
+                    g.DrawString(aPage.CreateDate.ToString("yyyy年MM月dd日 (ddd)"), f, fw, New Rectangle(dateRect.X, y, dateRect.Width, dateRect.Height), sf)
 
                     '' time
-                    g.DrawString(aPage.CreateDate.ToString("HH:mm"), f, fw, New Rectangle(rx3.X, y, rx3.Width, rx3.Height), sf)
+                    g.DrawString(aPage.CreateDate.ToString("HH:mm"), f, fw, New Rectangle(timeRect.X, y, timeRect.Width, timeRect.Height), sf)
 
                     '' user
-                    g.DrawString(aPage.CreateUserName, f, fw, New Rectangle(rx4.X, y, rx4.Width, rx4.Height), sf)
+                    g.DrawString(aPage.CreateUserName, f, fw, New Rectangle(userRect.X, y, userRect.Width, userRect.Height), sf)
 
                     ' updated data (second line)
                     y += 18
                     sf.LineAlignment = StringAlignment.Near
-                    g.DrawString("更新:", f, fw, New Rectangle(rx.X, y, rx.Width, rx.Height), sf)
+                    g.DrawString("更新:", f, fw, New Rectangle(labelRect.X, y, labelRect.Width, labelRect.Height), sf)
 
                     sf.LineAlignment = StringAlignment.Near
-                    g.DrawString(aPage.UpdateDate.ToString("yyyy年MM月dd日 (ddd)"), f, fw, New Rectangle(rx2.X, y, rx2.Width, rx2.Height), sf)
+                    g.DrawString(aPage.UpdateDate.ToString("yyyy年MM月dd日 (ddd)"), f, fw, New Rectangle(dateRect.X, y, dateRect.Width, dateRect.Height), sf)
 
                     '' time
-                    g.DrawString(aPage.UpdateDate.ToString("HH:mm"), f, fw, New Rectangle(rx3.X, y, rx3.Width, rx3.Height), sf)
+                    g.DrawString(aPage.UpdateDate.ToString("HH:mm"), f, fw, New Rectangle(timeRect.X, y, timeRect.Width, timeRect.Height), sf)
 
                     '' user
-                    g.DrawString(aPage.UpdateUserName, f, fw, New Rectangle(rx4.X, y, rx4.Width, rx4.Height), sf)
+                    g.DrawString(aPage.UpdateUserName, f, fw, New Rectangle(userRect.X, y, userRect.Width, userRect.Height), sf)
                 End If
 
 
@@ -312,11 +307,9 @@ Partial Public Class MedicalRecordRenderer
             ' A prescription section with no dosages draws nothing, not even its header.
             If xSection.Dosages.Count > 0 Then
                 Me.DrawPrescriptionHeader(xSection, g)
-                Using enumerator As IEnumerator(Of Dosage) = xSection.Dosages.GetEnumerator
-                    Do While enumerator.MoveNext
-                        Me.DrawDosage(enumerator.Current, g)
-                    Loop
-                End Using
+                For Each aDosage As Dosage In xSection.Dosages
+                    Me.DrawDosage(aDosage, g)
+                Next
             End If
         Else
             Throw New NotImplementedException
@@ -328,35 +321,27 @@ Partial Public Class MedicalRecordRenderer
         ' In this layout only Free and Subject parts and their separators are drawn. Other
         ' parts are skipped.
         If newlayout Then
-            Using enumerator As IEnumerator(Of SoapPart) = section.SoapParts.GetEnumerator
-                Do While enumerator.MoveNext
-                    '' temporary: dont draw A or P if this is verite document
-                    Dim x As SoapPart = enumerator.Current
-                    If (x.SectionType = MedicalRecordViewSoapPart.Free OrElse x.SectionType = MedicalRecordViewSoapPart.Subject) Then
-                        Me.DrawSoapPart(x, g)
-                        Me.DrawSoapPartSeparator(x, g)
-                    End If
-                Loop
-            End Using
-        Else
-            Using enumerator As IEnumerator(Of SoapPart) = section.SoapParts.GetEnumerator
-                Do While enumerator.MoveNext
-                    Dim x As SoapPart = enumerator.Current
+            For Each x As SoapPart In section.SoapParts
+                '' temporary: dont draw A or P if this is verite document
+                If (x.SectionType = MedicalRecordViewSoapPart.Free OrElse x.SectionType = MedicalRecordViewSoapPart.Subject) Then
                     Me.DrawSoapPart(x, g)
                     Me.DrawSoapPartSeparator(x, g)
-                Loop
-            End Using
+                End If
+            Next
+        Else
+            For Each x As SoapPart In section.SoapParts
+                Me.DrawSoapPart(x, g)
+                Me.DrawSoapPartSeparator(x, g)
+            Next
         End If
     End Sub
 
     Friend Overridable Sub DrawSoapPart(ByVal aSoapPart As SoapPart, ByVal g As Graphics)
         Me.DrawSoapPartLabel(aSoapPart, g)
 
-        Using enumerator As IEnumerator(Of MedicalRecordViewItem) = aSoapPart.Elements.GetEnumerator
-            Do While enumerator.MoveNext
-                Me.DrawElement(enumerator.Current, g)
-            Loop
-        End Using
+        For Each aElement As MedicalRecordViewItem In aSoapPart.Elements
+            Me.DrawElement(aElement, g)
+        Next
     End Sub
 
     Protected Overridable Sub DrawSoapPartLabel(ByVal aSoapPart As SoapPart, ByVal g As Graphics)
@@ -417,10 +402,10 @@ Partial Public Class MedicalRecordRenderer
     End Sub
 
     Friend Overridable Sub DrawImageItem(ByVal item As MedicalRecordViewImageItem, ByVal g As Graphics)
-        Dim re As New Rectangle(item.Bounds.X, (item.Bounds.Y + mMedicalRecordView.ViewOffset * -1), item.Bounds.Width, item.Bounds.Height)
-        Me.DrawImage(item.Image, New Rectangle(item.Bounds.X, (item.Bounds.Y + mMedicalRecordView.ViewOffset * -1), item.Bounds.Width, item.Bounds.Height), g, Color.White)
+        Dim rect As New Rectangle(item.Bounds.X, (item.Bounds.Y + mMedicalRecordView.ViewOffset * -1), item.Bounds.Width, item.Bounds.Height)
+        Me.DrawImage(item.Image, rect, g, Color.White)
         If item.Focused Then
-            Me.DrawHotSpot(re, g, mMedicalRecordView)
+            Me.DrawHotSpot(rect, g, mMedicalRecordView)
         End If
     End Sub
 
@@ -468,13 +453,11 @@ Partial Public Class MedicalRecordRenderer
         Me.DrawDosageBackground(aDosage, g)
         Me.DrawPrescriptionFixedColumnBackground(aDosage, g)
 
-        Using enumerator As IEnumerator(Of DosageItem) = aDosage.Items.GetEnumerator
-            Do While enumerator.MoveNext
-                Me.DrawDosageItem(enumerator.Current, g)
-            Loop
-        End Using
+        For Each aDosageItem As DosageItem In aDosage.Items
+            Me.DrawDosageItem(aDosageItem, g)
+        Next
 
-        Dim y As New Rectangle(aDosage.Bounds.X, (aDosage.Bounds.Y + mMedicalRecordView.ViewOffset * -1), mMedicalRecordView.PrescriptionNoColumnWidth, aDosage.Bounds.Height)
+        Dim numberRect As New Rectangle(aDosage.Bounds.X, (aDosage.Bounds.Y + mMedicalRecordView.ViewOffset * -1), mMedicalRecordView.PrescriptionNoColumnWidth, aDosage.Bounds.Height)
 
         Using sf As New StringFormat
             sf.Alignment = StringAlignment.Far
@@ -483,18 +466,18 @@ Partial Public Class MedicalRecordRenderer
             ' Dosages with an Undefined category show neither a number nor a category.
             ' Otherwise the number is Index + 1, so the first dosage reads 1.
             If aDosage.Category <> DosageCategory.Undefined Then
-                g.DrawString((aDosage.Index + 1).ToString, mMedicalRecordView.Font, Brushes.Black, y, sf)
+                g.DrawString((aDosage.Index + 1).ToString, mMedicalRecordView.Font, Brushes.Black, numberRect, sf)
             End If
         End Using
 
         ' The category column starts 2 px after the number column.
-        Dim rectangle2 As New Rectangle(((aDosage.Bounds.X + mMedicalRecordView.PrescriptionNoColumnWidth) + 2), (aDosage.Bounds.Top + mMedicalRecordView.ViewOffset * -1), mMedicalRecordView.PrescriptionCategoryColumnWidth, aDosage.Bounds.Height)
+        Dim categoryRect As New Rectangle(((aDosage.Bounds.X + mMedicalRecordView.PrescriptionNoColumnWidth) + 2), (aDosage.Bounds.Top + mMedicalRecordView.ViewOffset * -1), mMedicalRecordView.PrescriptionCategoryColumnWidth, aDosage.Bounds.Height)
         Using sf As New StringFormat
             sf.Alignment = StringAlignment.Near
             sf.FormatFlags = StringFormatFlags.NoWrap
             sf.LineAlignment = StringAlignment.Near
             If aDosage.Category <> DosageCategory.Undefined Then
-                g.DrawString(CStr(MedicalRecordViewUtility.GetCategory(aDosage.Category)), mMedicalRecordView.Font, Brushes.Black, rectangle2, sf)
+                g.DrawString(CStr(MedicalRecordViewUtility.GetCategory(aDosage.Category)), mMedicalRecordView.Font, Brushes.Black, categoryRect, sf)
             End If
         End Using
     End Sub
@@ -523,7 +506,7 @@ Partial Public Class MedicalRecordRenderer
         ' The name column gets whatever the quantity and unit columns leave. For example, with
         ' item X 0, width 400, quantity 60 and unit 50: name spans 0..290, quantity 290..350,
         ' and unit 355..405 after a 5 px gap.
-        Dim y As New Rectangle(aDosageItem.Bounds.X, (aDosageItem.Bounds.Top + mMedicalRecordView.ViewOffset * -1), ((aDosageItem.Bounds.Width - mMedicalRecordView.PrescriptionQuantityColumnWidth) - mMedicalRecordView.PrescriptionUnitColumnWidth), aDosageItem.Bounds.Height)
+        Dim nameRect As New Rectangle(aDosageItem.Bounds.X, (aDosageItem.Bounds.Top + mMedicalRecordView.ViewOffset * -1), ((aDosageItem.Bounds.Width - mMedicalRecordView.PrescriptionQuantityColumnWidth) - mMedicalRecordView.PrescriptionUnitColumnWidth), aDosageItem.Bounds.Height)
 
         Using sf As StringFormat = StringFormat.GenericTypographic
             sf.Alignment = StringAlignment.Near
@@ -532,27 +515,27 @@ Partial Public Class MedicalRecordRenderer
             ' MeasureTrailingSpaces is left.
             sf.FormatFlags = StringFormatFlags.MeasureTrailingSpaces
 
-            g.DrawString((aDosageItem.Prefix & aDosageItem.Name & aDosageItem.Postfix), mMedicalRecordView.Font, Brushes.Black, y, sf)
+            g.DrawString((aDosageItem.Prefix & aDosageItem.Name & aDosageItem.Postfix), mMedicalRecordView.Font, Brushes.Black, nameRect, sf)
         End Using
 
-        Dim rectangle As New Rectangle(y.Right, (aDosageItem.Bounds.Top + mMedicalRecordView.ViewOffset * -1), mMedicalRecordView.PrescriptionQuantityColumnWidth, aDosageItem.Bounds.Height)
+        Dim quantityRect As New Rectangle(nameRect.Right, (aDosageItem.Bounds.Top + mMedicalRecordView.ViewOffset * -1), mMedicalRecordView.PrescriptionQuantityColumnWidth, aDosageItem.Bounds.Height)
         Using sf As StringFormat = StringFormat.GenericTypographic
             sf.Alignment = StringAlignment.Far
             sf.LineAlignment = StringAlignment.Near
             sf.FormatFlags = StringFormatFlags.MeasureTrailingSpaces
             ' A quantity of 0 hides both the quantity and its unit. The name is still drawn.
             If aDosageItem.Quantity <> 0 Then
-                g.DrawString(aDosageItem.Quantity.ToString, mMedicalRecordView.Font, Brushes.Black, rectangle, sf)
+                g.DrawString(aDosageItem.Quantity.ToString, mMedicalRecordView.Font, Brushes.Black, quantityRect, sf)
             End If
         End Using
 
-        Dim rectangle2 As New Rectangle((rectangle.Right + 5), (aDosageItem.Bounds.Top + mMedicalRecordView.ViewOffset * -1), mMedicalRecordView.PrescriptionUnitColumnWidth, aDosageItem.Bounds.Height)
+        Dim unitRect As New Rectangle((quantityRect.Right + 5), (aDosageItem.Bounds.Top + mMedicalRecordView.ViewOffset * -1), mMedicalRecordView.PrescriptionUnitColumnWidth, aDosageItem.Bounds.Height)
         Using sf As StringFormat = StringFormat.GenericTypographic
             sf.Alignment = StringAlignment.Near
             sf.LineAlignment = StringAlignment.Near
             sf.FormatFlags = StringFormatFlags.MeasureTrailingSpaces
             If aDosageItem.Quantity <> 0 Then
-                g.DrawString(aDosageItem.Unit, mMedicalRecordView.Font, Brushes.Black, rectangle2, sf)
+                g.DrawString(aDosageItem.Unit, mMedicalRecordView.Font, Brushes.Black, unitRect, sf)
             End If
         End Using
     End Sub
