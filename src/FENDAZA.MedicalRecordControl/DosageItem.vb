@@ -3,7 +3,7 @@ Imports System.Drawing.Drawing2D
 Imports FENDAZA.PrintPreview.TextFormatter
 
 ''' <summary>
-''' self-contained (微型) 的 dosage item 資料項目
+''' One drug line of a dosage: its name, quantity and unit.
 ''' </summary>
 Public Class DosageItem
     Implements ICloneable
@@ -149,10 +149,6 @@ Public Class DosageItem
             Return False
         End If
         Dim item As DosageItem = DirectCast(obj, DosageItem)
-
-        If item.MedicalRecordView IsNot MedicalRecordView Then
-            Return False
-        End If
 
         If item.MedicalRecordView IsNot MedicalRecordView Then
             Return False

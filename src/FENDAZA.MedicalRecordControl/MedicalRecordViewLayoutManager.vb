@@ -203,7 +203,6 @@ Public Class MedicalRecordViewLayoutManager
         Dim totalHeight As Integer
         Dim nextElementTop As Integer
         nextElementTop = elementsTop
-        Dim contentWidth As Integer = mMedicalRecordView.Bounds.Width - mMedicalRecordView.vScrollBar.Width - mMedicalRecordView.SoapPartLabelWidth
         If elements.Count = 0 Then
             If mMedicalRecordView.AllowEdit AndAlso mMedicalRecordView.Pages.Count = 1 Then
                 elements.Add(New MedicalRecordViewRtfItem(mMedicalRecordView, MedicalRecordViewUtility.ConvertToRtf("", mMedicalRecordView.Font)))

@@ -20,8 +20,7 @@ Public Class MedicalRecordViewUtility
         Else
             mRichTextBox.Clear()
         End If
-        Dim tb As RichTextBox = mRichTextBox
-        With tb
+        With mRichTextBox
             .LanguageOption = System.Windows.Forms.RichTextBoxLanguageOptions.UIFonts
             .Text = sourceText
             ' Setting Font after Text applies that font to the whole text.
@@ -38,8 +37,7 @@ Public Class MedicalRecordViewUtility
         Else
             mRichTextBox.Clear()
         End If
-        Dim tb As RichTextBox = mRichTextBox
-        With tb
+        With mRichTextBox
             .LanguageOption = System.Windows.Forms.RichTextBoxLanguageOptions.UIFonts
             .Rtf = rtf
         End With
@@ -65,7 +63,7 @@ Public Class MedicalRecordViewUtility
             sText.LineAlignment = StringAlignment.Near
             ' MeasureTrailingSpaces gives a space its width. Without it a space measures zero and
             ' the following characters overlap it.
-            sText.FormatFlags = CType(StringFormatFlags.MeasureTrailingSpaces, System.Drawing.StringFormatFlags)
+            sText.FormatFlags = StringFormatFlags.MeasureTrailingSpaces
             For i As Integer = 0 To mRichTextBox.TextLength - 1
                 mRichTextBox.SelectionStart = i
                 mRichTextBox.SelectionLength = 1
@@ -111,7 +109,7 @@ Public Class MedicalRecordViewUtility
         Using sText As StringFormat = StringFormat.GenericTypographic()
             sText.Alignment = StringAlignment.Near
             sText.LineAlignment = StringAlignment.Near
-            sText.FormatFlags = CType(StringFormatFlags.MeasureTrailingSpaces, System.Drawing.StringFormatFlags)
+            sText.FormatFlags = StringFormatFlags.MeasureTrailingSpaces
             For i As Integer = 0 To mRichTextBox.TextLength - 1
                 mRichTextBox.SelectionStart = i
                 mRichTextBox.SelectionLength = 1
@@ -152,7 +150,7 @@ Public Class MedicalRecordViewUtility
         Using sText As StringFormat = StringFormat.GenericTypographic()
             sText.Alignment = StringAlignment.Near
             sText.LineAlignment = StringAlignment.Near
-            sText.FormatFlags = CType(StringFormatFlags.MeasureTrailingSpaces, System.Drawing.StringFormatFlags)
+            sText.FormatFlags = StringFormatFlags.MeasureTrailingSpaces
             sz = graphics.MeasureString(text, font, layoutWidth, sText)
         End Using
         Return sz
@@ -190,7 +188,6 @@ Public Class MedicalRecordViewUtility
         End With
         Dim result As String = tb.Rtf
         tb.Dispose()
-        tb = Nothing
         Return result
     End Function
 

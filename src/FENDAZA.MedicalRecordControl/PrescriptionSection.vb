@@ -42,7 +42,7 @@ Partial Public Class PrescriptionSection
         Dim aSection As PrescriptionSection = DirectCast(obj, PrescriptionSection)
 
         '処方オブジェクトが異なる場合は一致しないものとする
-        If CObj(aSection.MedicalRecordView) IsNot CObj(Me.MedicalRecordView) Then Return False
+        If aSection.MedicalRecordView IsNot Me.MedicalRecordView Then Return False
 
         If aSection.Dosages Is Nothing = True Then Return False
         If aSection.Dosages.Count <> Me.Dosages.Count Then Return False

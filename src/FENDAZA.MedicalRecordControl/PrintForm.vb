@@ -9,7 +9,7 @@ Public Class PrintForm
     Dim _nameBounds As Rectangle
     Dim _no, _name As String
     Dim _font As Font
-    Dim _medicalCatagory As String
+    Dim _medicalCategory As String
     Dim _flgPrint2 As Boolean
     ReadOnly Property PageBound() As Rectangle
         Get
@@ -37,7 +37,7 @@ Public Class PrintForm
         _no = no
         _name = name
         _font = font
-        _medicalCatagory = category
+        _medicalCategory = category
         _flgPrint2 = flgPrint2
         _pageBounds = New Rectangle(40, 70, 827 - 80, 1169 - 70 - 40)
         _pageLeftBounds = New Rectangle(_pageBounds.X, _pageBounds.Y, _pageBounds.Width \ 2, _pageBounds.Height)
@@ -54,7 +54,7 @@ Public Class PrintForm
         ' When _flgPrint2 is set, the record name is drawn at the page's left edge on the same
         ' baseline as the patient name.
         If _flgPrint2 = True Then
-            Dim strCategory As String = String.Format("カルテ名 {0}　", _medicalCatagory)
+            Dim strCategory As String = String.Format("カルテ名 {0}　", _medicalCategory)
             g.DrawString(strCategory, _font, Brushes.Black, New PointF(_pageBounds.X, _nameBounds.Y + 7))
         End If
 
@@ -72,8 +72,8 @@ Public Class PrintForm
 
         Dim height As Integer = 30
 
-        Dim FM As New Font("メイリオ", 9, FontStyle.Regular)
-        Dim Str As String = "既往歴・原因・主要症状・経過等"
+        Dim headingFont As New Font("メイリオ", 9, FontStyle.Regular)
+        Dim leftHeading As String = "既往歴・原因・主要症状・経過等"
 
         ' Each heading cell is half the page width and 30 high. For example, a 700-wide page gives
         ' two 350-wide cells, with the right one starting at Left + 350.
@@ -86,10 +86,10 @@ Public Class PrintForm
             fm1.Alignment = StringAlignment.Center
             fm1.LineAlignment = StringAlignment.Center
             '描画
-            g.DrawString(Str, FM, Brushes.Black, leftRect, fm1)
+            g.DrawString(leftHeading, headingFont, Brushes.Black, leftRect, fm1)
         End Using
 
-        Dim Str1 As String = "処方・手術・処置等"
+        Dim rightHeading As String = "処方・手術・処置等"
         Dim rightRect As Rectangle = New Rectangle(leftRect.Right,
                                             _pageBounds.Top,
                                             CInt(_pageBounds.Width / 2),
@@ -99,11 +99,12 @@ Public Class PrintForm
         Using fm2 As New StringFormat()
             fm2.Alignment = StringAlignment.Center
             fm2.LineAlignment = StringAlignment.Center
-            g.DrawString(Str1, FM, Brushes.Black, rightRect, fm2)
+            g.DrawString(rightHeading, headingFont, Brushes.Black, rightRect, fm2)
         End Using
 
-        ' FM is not in a Using block, so it is disposed here, after both headings are drawn.
-        FM.Dispose()
+        ' headingFont is not in a Using block, so it is disposed here, after both headings are
+        ' drawn.
+        headingFont.Dispose()
 
         Using PN As New Pen(Color.Black, 0.5)
             ' The heading row's bottom rule is drawn at Top + 30, matching the heading cell

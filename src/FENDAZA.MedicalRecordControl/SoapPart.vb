@@ -153,13 +153,13 @@ Partial Public Class SoapPart : Implements ICloneable, IOffsetControllable
             Return False
         End If
 
-        Dim pSection As SoapPart = CType(obj, SoapPart)
+        Dim other As SoapPart = CType(obj, SoapPart)
 
         ' Equal parts need the same Index, type and elements. Bounds and label bounds are ignored,
         ' so a layout change alone does not affect equality.
-        If (Not (pSection.Index = Me.Index)) Then Return False
-        If (Not (pSection.SectionType = Me.SectionType)) Then Return False
-        If (Not (pSection.Elements.Equals(Me.Elements))) Then Return False
+        If (Not (other.Index = Me.Index)) Then Return False
+        If (Not (other.SectionType = Me.SectionType)) Then Return False
+        If (Not (other.Elements.Equals(Me.Elements))) Then Return False
 
         Return True
 

@@ -143,18 +143,18 @@ Public Class SoapPartList : Implements IList(Of SoapPart), ICloneable
 
     Public Function Clone() As Object Implements System.ICloneable.Clone
 
-        Dim newSoapPart As New SoapPartList(mMedicalRecordView)
+        Dim newList As New SoapPartList(mMedicalRecordView)
         ' The clones take the places of the five fresh parts.
-        newSoapPart.mParts.Clear()
+        newList.mParts.Clear()
 
         For Each item As SoapPart In mParts
 
-            newSoapPart.Add(CType(item.Clone, SoapPart))
+            newList.Add(CType(item.Clone, SoapPart))
 
         Next
 
 
-        Return newSoapPart
+        Return newList
 
     End Function
 
