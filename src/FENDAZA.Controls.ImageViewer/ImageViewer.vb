@@ -112,7 +112,7 @@ Public Class ImageViewer
     End Property
 
 
-    ' Puclic Property Scale accessor
+    ' Public Property Scale accessor
     Public Property Scale() As Single
         Get
             Return Me._Scale
@@ -177,7 +177,7 @@ Public Class ImageViewer
     '==================================================
 #Region "Methods"
 
-    'Puclic Method  Set Image
+    'Public Method  Set Image
     Public Sub SetPicture(fn As String, biz As Business.Patient_image)
 
         Try
@@ -287,7 +287,7 @@ Public Class ImageViewer
                 If Me._SizeToFit Then  ' we're sizing the image to fit the client area
                     ' Figure out the appropriate scale to fill the client area -
                     ' take the smaller of the two scale values
-                    If CType(Me.Width, Double) / CType(Me._Bitmap.Width, Double) < CType(Me.Height, Double) / CType(Me._Bitmap.Height, Double) Then
+                    If Me.Width / Me._Bitmap.Width < Me.Height / Me._Bitmap.Height Then
                         ' Picks the smaller ratio so the whole image fits. Example: 640x480
                         ' control, 1280x720 image gives 0.5 against 0.667, so 0.5; drawn 640x360
                         ' with offsets X 0 and Y 60.
@@ -368,16 +368,16 @@ Public Class ImageViewer
             g.FillRectangle(b, memo_rect)
         End Using
 
-        Dim rect2 As New Rectangle(memo_rect.X, memo_rect.Y, memo_rect.Width, memo_rect.Height)
-        rect2.Inflate(-12, -12)
+        Dim textRect As Rectangle = memo_rect
+        textRect.Inflate(-12, -12)
         If Me.m_Biz Is Nothing OrElse String.IsNullOrEmpty(Me.m_Biz.Memo) Then
             Using sf As New StringFormat
                 sf.Alignment = StringAlignment.Center
                 sf.LineAlignment = StringAlignment.Center
-                g.DrawString("メモはありません。", Me.Font, Brushes.Gray, rect2, sf)
+                g.DrawString("メモはありません。", Me.Font, Brushes.Gray, textRect, sf)
             End Using
         Else
-            g.DrawString(Me.m_Biz.Memo, Me.Font, Brushes.Black, rect2)
+            g.DrawString(Me.m_Biz.Memo, Me.Font, Brushes.Black, textRect)
         End If
 
         g.DrawRectangle(Pens.Gray, memo_rect)
@@ -471,7 +471,7 @@ Public Class ImageViewer
                 End Using
 
                 If cropBitmap IsNot Nothing Then cropBitmap.Dispose()
-                cropBitmap = CType(New Bitmap(cropWidth, cropHeight), Bitmap)
+                cropBitmap = New Bitmap(cropWidth, cropHeight)
                 Using g As Graphics = Graphics.FromImage(cropBitmap)
                     g.InterpolationMode = InterpolationMode.HighQualityBicubic
                     g.PixelOffsetMode = PixelOffsetMode.HighQuality
