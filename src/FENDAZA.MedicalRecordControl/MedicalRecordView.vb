@@ -496,7 +496,6 @@ Public Class MedicalRecordView
             Return False
         End If
 
-        mLayoutManager.GetPageBounds(pageIndex)
         Return True
     End Function
 
