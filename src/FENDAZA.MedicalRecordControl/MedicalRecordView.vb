@@ -914,7 +914,7 @@ Public Class MedicalRecordView
             ' so it must hold at least as many ids as there were examination dates; without it
             ' the examination date picks the page. Only the first page with the id or date is
             ' drawn. If no page has it, this sheet stays without notes and the next one follows.
-            For Each aPage As Page In (From p As Page In Pages Where If(mMedicalRecordIDs Is Nothing, p.ExaminationDate = mExaminationDates(mPrintToPage), p.Medicalrecord72Id = mMedicalRecordIDs(mPrintToPage)))
+            For Each aPage As Page In (From p As Page In Pages Where IsRecordToPrint(p))
                 ' A new record always starts at its first SOAP part and first element.
                 whichSoapPart = 0
                 whichItem = 0
@@ -952,10 +952,17 @@ Public Class MedicalRecordView
         ' record.
         printRemainFlag = False
     End Sub
+    ''' <summary>
+    ''' True for the page of record mPrintToPage: the one with its id, or without ids the one with
+    ''' its examination date.
+    ''' </summary>
+    Private Function IsRecordToPrint(ByVal p As Page) As Boolean
+        Return If(mMedicalRecordIDs Is Nothing, p.ExaminationDate = mExaminationDates(mPrintToPage), p.Medicalrecord72Id = mMedicalRecordIDs(mPrintToPage))
+    End Function
     Private Sub PrintPage2(ByVal sender As Object, ByVal e As Printing.PrintPageEventArgs)
         ' One sheet per id. DrawPage runs in the unsplit mode, which never sets
         ' needNextPageFlag.
-        For Each aPage As Page In (From p As Page In Pages Where If(mMedicalRecordIDs Is Nothing, p.ExaminationDate = mExaminationDates(mPrintToPage), p.Medicalrecord72Id = mMedicalRecordIDs(mPrintToPage)))
+        For Each aPage As Page In (From p As Page In Pages Where IsRecordToPrint(p))
             DrawPage(aPage, e, False)
             Exit For
         Next
@@ -966,7 +973,7 @@ Public Class MedicalRecordView
         If printRemainFlag = False Then
             ' Same flow as PrintPage, but records are looked up in the PageList given to
             ' PrintPreview73 instead of Pages.
-            For Each aPage As Page In (From p As Page In mPages73 Where If(mMedicalRecordIDs Is Nothing, p.ExaminationDate = mExaminationDates(mPrintToPage), p.Medicalrecord72Id = mMedicalRecordIDs(mPrintToPage)))
+            For Each aPage As Page In (From p As Page In mPages73 Where IsRecordToPrint(p))
                 whichSoapPart = 0
                 whichItem = 0
                 DrawPage(aPage, e, True)
